@@ -13,7 +13,7 @@ namespace ServiceInstaller
 		private static string strSerUpdate;
 		
 		[STAThread]
-		public static void main(string[] args)
+		public static void Main(string[] args)
 		{
 			if (args.Length == 0)
 			{

@@ -37,6 +37,36 @@ Partial Public Module ModuleAPI
     Public bhfId As String = ""
     Public dvcSrlNo As String = ""
 
+    ''' <summary>
+    ''' Expects one argument made of fields joined by "æ": action, SQL Server name, company
+    ''' database, supplier invoice number, then optional "~"-separated BaseUrl~tpin~bhfId.
+    ''' </summary>
+    Sub Main(args() As String)
+        If args.Length = 0 Then
+            MsgBox("Please enter an argument. There is no argument provided!", MsgBoxStyle.Information)
+            Exit Sub
+        End If
+        strSerUpdate = args(0)
+        Dim Simpl() As String = strSerUpdate.Split("æ")
+        StrAction = Simpl(0)
+        SqlServerName = Simpl(1)
+        ComnyCode = Simpl(2)
+        If Simpl.Length > 4 AndAlso Simpl(4) <> "" Then
+            Dim Split1() As String = Simpl(4).Split("~")
+            BaseUrl = Split1(0)
+            tpin = Split1(1)
+            bhfId = Split1(2)
+        End If
+        con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+        If StrAction = "SAVESTOCKITEMS" Then
+            FnUpdateStock(Simpl(3))
+        ElseIf StrAction = "SAVESTOCKMASTER" Then
+            FnUpdateStockInfo(Simpl(3))
+        ElseIf StrAction = "UPDATEITEMSTOCKPURCHASE" Then
+            FnUpdateStockItemInfo(Simpl(3))
+        End If
+    End Sub
+
 #Region "EINVOICE"
     Public Function SafeParse(value As Object) As JToken
         If value Is DBNull.Value OrElse value.ToString().Trim() = "" Then
