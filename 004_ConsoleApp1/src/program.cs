@@ -100,7 +100,7 @@ namespace ConsoleApp1
                         content = new StringContent(strJSON1, Encoding.UTF8, "application/json");
                         // The numeric id goes into the path, so the PATCH targets only this
                         // device's login record.
-                        request = new HttpRequestMessage(method1, "http://203.0.113.10:8000/logindetails/" + id + "") { Content = content };
+                        request = new HttpRequestMessage(method1, System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/logindetails/" + id + "") { Content = content };
                         var response1 = await client1.SendAsync(request);
                         responseString1 = await response1.Content.ReadAsStringAsync();
                         #endregion
@@ -293,10 +293,10 @@ namespace ConsoleApp1
 
                         content = new StringContent(strJSON, Encoding.UTF8, "application/json");
                         method = new HttpMethod("POST");
-                        request = new HttpRequestMessage(method, "http://203.0.113.10:8000/reportdata") { Content = content };
+                        request = new HttpRequestMessage(method, System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/reportdata") { Content = content };
                         // Each device results in two requests, first the PATCH and then this POST.
                         // This repeats for every device in the argument.
-                        var response = await client.PostAsync("http://203.0.113.10:8000/reportdata", content);
+                        var response = await client.PostAsync(System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/reportdata", content);
                         responseString = await response.Content.ReadAsStringAsync();
                         
                         #endregion
