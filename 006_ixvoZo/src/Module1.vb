@@ -127,6 +127,7 @@ Module Module1
         ''' empty ItemList instead of null members.
         ''' </summary>
         Public Sub New()
+            Me.Version = "1.1"
             Me.TranDtls = New TranDtls()
             Me.DocDtls = New DocDtls()
             Me.SellerDtls = New SellerDtls()
@@ -722,9 +723,7 @@ Module Module1
                     Dim sqlconnection5 = New SqlConnection(STRSTRING(0))
                     EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
                     EInvoiceRoot.Item(0).BuyerDtls.Ph = sqlReader3("MobileNo")
-                    ' The e-mail is taken straight from the ledger's email column, with no
-                    ' placeholder substitution.
-                    EInvoiceRoot.Item(0).BuyerDtls.Em = sqlReader3("email")
+                    EInvoiceRoot.Item(0).BuyerDtls.Em = sqlReader3("emailaddress1")
 
                 End While
                 sqlconnection3.Close()
