@@ -149,8 +149,8 @@ Partial Public Module ModuleAPI
                         "            ""remark"": """ & remark & """," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"":""" & strUserName & """," & vbCrLf &
-                        "            ""modrNm"":""" & strUserid & """," & vbCrLf &
-                        "            ""modrId"": """ & strUserName & """," & vbCrLf &
+                        "            ""modrNm"":""" & strUserName & """," & vbCrLf &
+                        "            ""modrId"": """ & strUserid & """," & vbCrLf &
                         "            ""itemList"": [" & String.Join(",", allItemList) & "]" & vbCrLf &
                         "        }"
                     Using client As New HttpClient()
@@ -248,8 +248,8 @@ Partial Public Module ModuleAPI
                         "            ""bhfId"": """ & bhfId & """," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"": """ & strUserName & """," & vbCrLf &
-                        "            ""modrNm"":""" & strUserid & """," & vbCrLf &
-                        "            ""modrId"": """ & strUserName & """," & vbCrLf &
+                        "            ""modrNm"":""" & strUserName & """," & vbCrLf &
+                        "            ""modrId"": """ & strUserid & """," & vbCrLf &
                         "            ""stockItemList"": [" & String.Join(",", allItemListUpdateStock) & "]" & vbCrLf &
                         "        }"
 
@@ -411,8 +411,8 @@ Partial Public Module ModuleAPI
                         "            ""remark"": """ & remark & """," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"":""" & strUserName & """," & vbCrLf &
-                        "            ""modrNm"":""" & strUserid & """," & vbCrLf &
-                        "            ""modrId"": """ & strUserName & """," & vbCrLf &
+                        "            ""modrNm"":""" & strUserName & """," & vbCrLf &
+                        "            ""modrId"": """ & strUserid & """," & vbCrLf &
                         "            ""itemList"": [" & String.Join(",", allItemList) & "]" & vbCrLf &
                         "        }"
                     Using client As New HttpClient()
@@ -485,8 +485,8 @@ Partial Public Module ModuleAPI
                         "            ""bhfId"": """ & bhfId & """," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"": """ & strUserName & """," & vbCrLf &
-                        "            ""modrNm"":""" & strUserid & """," & vbCrLf &
-                        "            ""modrId"": """ & strUserName & """," & vbCrLf &
+                        "            ""modrNm"":""" & strUserName & """," & vbCrLf &
+                        "            ""modrId"": """ & strUserid & """," & vbCrLf &
                         "            ""stockItemList"": [" & String.Join(",", allItemListUpdateStock) & "]" & vbCrLf &
                         "        }"
 

@@ -135,8 +135,8 @@ Partial Public Module ModuleAPI
             " & """remark"": """ & remark & """,
             " & """regrId"": """ & strUserid & """,
             " & """regrNm"":""" & strUserName & """,
-            " & """modrNm"":""" & strUserid & """,
-            " & """modrId"": """ & strUserName & """,
+            " & """modrNm"":""" & strUserName & """,
+            " & """modrId"": """ & strUserid & """,
             " & """itemList"": [" & String.Join(",", stockItemList1) & "]
         }"
 
@@ -225,8 +225,8 @@ Partial Public Module ModuleAPI
             " & """bhfId"": """ & bhfId & """,
             " & """regrId"": """ & strUserid & """,
             " & """regrNm"": """ & strUserName & """,
-            " & """modrNm"":""" & strUserid & """,
-            " & """modrId"": """ & strUserName & """,
+            " & """modrNm"":""" & strUserName & """,
+            " & """modrId"": """ & strUserid & """,
             " & """stockItemList"": [" & String.Join(",", stockItemList1) & "]
         }"
                     Using httpClient As New HttpClient()

@@ -10,7 +10,7 @@ Imports System.Threading
 ''' </summary>
 Public Module Harness
     Public ReadOnly Root As String = FindRoot()
-    Public Const SqlPort As Integer = 14331
+    Public ReadOnly SqlPort As Integer = FreePort()
     Public ReadOnly SqlServer As String = "127.0.0.1," & SqlPort
     Private ReadOnly SqlData As String = NewFolder()
     Private sqlStub As Process
@@ -28,6 +28,13 @@ Public Module Harness
             d = Path.GetDirectoryName(d.TrimEnd("/"c))
         Loop
         Return d
+    End Function
+
+    Public Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
     End Function
 
     Public Function NewFolder() As String
@@ -97,6 +104,8 @@ Public Module Harness
         Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
         xvfb.BeginErrorReadLine()
         Dim display = ":" & xvfb.StandardOutput.ReadLine().Trim()
+        ' Xvfb's bare root window is listed too: a box is whatever shows beyond it.
+        Dim idle = Xdo(display, "search", "--onlyvisible", "--name", ".*")
         Try
             Dim psi As New ProcessStartInfo("mono") With {.WorkingDirectory = r.WorkDir, .RedirectStandardOutput = True, .RedirectStandardError = True}
             psi.ArgumentList.Add(exePath)
@@ -109,7 +118,7 @@ Public Module Harness
                 Do Until p.WaitForExit(300)
                     If DateTime.Now > deadline Then p.Kill() : Throw New TimeoutException(exePath & " " & arg)
                     Dim shown = Xdo(display, "search", "--onlyvisible", "--name", ".*")
-                    If shown <> "" Then
+                    If shown <> idle Then
                         Thread.Sleep(500)
                         Xdo(display, "key", "Return")
                         r.Boxes += 1
