@@ -12,7 +12,7 @@ using System.Diagnostics;
 public static class Harness
 {
     public static readonly string Root = FindRoot();
-    public const int SqlPort = 14332;
+    public static readonly int SqlPort = FreePort();
     public static readonly string SqlServer = "127.0.0.1," + SqlPort;
     static readonly string SqlData = NewFolder();
     static Process? sqlStub;
@@ -24,6 +24,15 @@ public static class Harness
         var d = AppContext.BaseDirectory;
         while (!File.Exists(Path.Combine(d, "ErpSuite.slnx"))) d = Path.GetDirectoryName(d.TrimEnd('/'))!;
         return d;
+    }
+
+    public static int FreePort()
+    {
+        var l = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        l.Start();
+        var port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
+        l.Stop();
+        return port;
     }
 
     public static string NewFolder()
@@ -90,6 +99,8 @@ public static class Harness
         var xvfb = Process.Start(new ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") { RedirectStandardOutput = true, RedirectStandardError = true })!;
         xvfb.BeginErrorReadLine();
         var display = ":" + xvfb.StandardOutput.ReadLine()!.Trim();
+        // Xvfb's bare root window is listed too: a box is whatever shows beyond it.
+        var idle = Xdo(display, "search", "--onlyvisible", "--name", ".*");
         try
         {
             var psi = new ProcessStartInfo("mono") { WorkingDirectory = workDir, RedirectStandardOutput = true, RedirectStandardError = true };
@@ -105,7 +116,7 @@ public static class Harness
             {
                 if (DateTime.Now > deadline) { p.Kill(); throw new TimeoutException(exePath + " " + arg); }
                 var shown = Xdo(display, "search", "--onlyvisible", "--name", ".*");
-                if (shown == "") continue;
+                if (shown == idle) continue;
                 Thread.Sleep(500);
                 Xdo(display, "key", "Return");
                 boxes++;
