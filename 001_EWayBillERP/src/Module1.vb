@@ -111,7 +111,7 @@ Module Module1
 
                     Dim rootpath As String = ""
 
-                    con = "Data Source=" & SqlServerName & "Initial Catalog=" & ComnyCode & "Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 
 
                     Dim billList As New List(Of BillList)
@@ -218,12 +218,12 @@ FROM    tblEwayBill where InvID =" & CStr(InvId) & "")
 
                             End Try
                             Try
-                                toPlace = dt.Rows(j).Item("toPlace")
+                                toPlace = dt.Rows(j).Item("Placeofconsignee")
                             Catch ex As Exception
 
                             End Try
                             Try
-                                toPincode = dt.Rows(j).Item("toPincode")
+                                toPincode = dt.Rows(j).Item("Pincodeoftheconsignee")
                             Catch ex As Exception
 
                             End Try
@@ -324,7 +324,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                     End If
                     dtTot = getDt(con, strTot)
                     If dtTot.Rows.Count > 0 Then
-                        For i As Integer = 0 To itemDataTable.Rows.Count - 1
+                        For i As Integer = 0 To dtTot.Rows.Count - 1
                             Dim obBill As New BillList
                             Try
                                 obBill.UserGSTIN = mCompanyGSTIN
@@ -391,7 +391,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             obBill.CGSTValue = Convert.ToDecimal(dtTot.Rows(i)("CGSTTotal").ToString)
                             obBill.SGSTValue = Convert.ToDecimal(dtTot.Rows(i)("SGSTTotal").ToString)
                             obBill.IGSTValue = Convert.ToDecimal(dtTot.Rows(i)("IGSTTotal").ToString)
-                            obBill.CessValue = Convert.ToDecimal(dtTot.Rows(i)("CessAmountTot").ToString)
+                            obBill.CessValue = Convert.ToDecimal(dtTot.Rows(i)("CessOnTax").ToString)
                             obBill.TotNonAdvolVal = 0.0
                             ' Other value is RoundOff plus OtherExpense. For example, -0.40 +
                             ' 50.00 = 49.60.
@@ -517,7 +517,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
 
                     Dim rootpath As String = ""
 
-                    con = "Data Source=" & SqlServerName & "Initial Catalog=" & ComnyCode & "Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 
 
                     Dim billList As New List(Of BillList)
@@ -613,12 +613,12 @@ FROM    tblEwayBill where InvID =" & CStr(InvId) & "")
 
                             End Try
                             Try
-                                toPlace = dt.Rows(j).Item("toPlace")
+                                toPlace = dt.Rows(j).Item("Placeofconsignee")
                             Catch ex As Exception
 
                             End Try
                             Try
-                                toPincode = dt.Rows(j).Item("toPincode")
+                                toPincode = dt.Rows(j).Item("Pincodeoftheconsignee")
                             Catch ex As Exception
 
                             End Try

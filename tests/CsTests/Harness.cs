@@ -96,7 +96,7 @@ public static class Harness
     {
         workDir ??= NewFolder();
         int boxes = 0;
-        var xvfb = Process.Start(new ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") { RedirectStandardOutput = true, RedirectStandardError = true })!;
+        var xvfb = Process.Start(new ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp -noreset") { RedirectStandardOutput = true, RedirectStandardError = true })!;
         xvfb.BeginErrorReadLine();
         var display = ":" + xvfb.StandardOutput.ReadLine()!.Trim();
         // Xvfb's bare root window is listed too: a box is whatever shows beyond it.

@@ -101,7 +101,8 @@ Public Module Harness
     ''' </summary>
     Public Function RunExe(exePath As String, arg As String, Optional workDir As String = Nothing) As RunResult
         Dim r As New RunResult With {.WorkDir = If(workDir, NewFolder())}
-        Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
+        ' -noreset: else the server resets when its last client (xdotool) leaves, and a program starting then finds no display.
+        Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp -noreset") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
         xvfb.BeginErrorReadLine()
         Dim display = ":" & xvfb.StandardOutput.ReadLine().Trim()
         ' Xvfb's bare root window is listed too: a box is whatever shows beyond it.
