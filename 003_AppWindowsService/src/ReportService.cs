@@ -16,6 +16,7 @@ namespace App.WindowsService;
 public class ReportService
 {
     private readonly HttpClient _httpClient;
+    private readonly IConfiguration _settings;
     private const string JokeApiUrl = "https://jokes.example/jokes/programming/random";
     private readonly JsonSerializerOptions _options = new() { PropertyNameCaseInsensitive = true };
     private bool blnUploadedSomething = false;
@@ -43,7 +44,8 @@ public class ReportService
     /// Instantiate.
     /// </summary>
     /// <param name="httpClient">HttpClient for API client.</param>
-    public ReportService(HttpClient httpClient) => _httpClient = httpClient;
+    /// <param name="settings">appsettings.json: ReportBackendUrl, DcsOnlineServer.</param>
+    public ReportService(HttpClient httpClient, IConfiguration settings) => (_httpClient, _settings) = (httpClient, settings);
     public async Task<string> GetReportLogAsync()
     {
         try
@@ -261,7 +263,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -330,7 +332,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -399,7 +401,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -468,7 +470,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -537,7 +539,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -606,7 +608,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -675,7 +677,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -744,7 +746,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -813,7 +815,7 @@ public class ReportService
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
                                         {
-                                            ReturnString += Result;
+                                            ReturnString += responseString;
                                         }
                                         else
                                         {
@@ -935,7 +937,7 @@ public class ReportService
     {
         try
         {
-            var connectionString = "Data Source=203.0.113.10,2255;Initial Catalog=DCSONLINE;Persist Security Info=True;User ID=sa;Password=<password>";
+            var connectionString = "Data Source=" + _settings["DcsOnlineServer"] + ";Initial Catalog=DCSONLINE;Persist Security Info=True;User ID=sa;Password=<password>";
 
             StringContent content = new StringContent("");
             if (Requests != null)
@@ -964,7 +966,7 @@ public class ReportService
 
                                 HttpMethod method = new HttpMethod("PATCH");
 
-                                HttpRequestMessage request = new HttpRequestMessage(method, "http://203.0.113.20:8000/logindetails/" + logindetail.id.ToString())
+                                HttpRequestMessage request = new HttpRequestMessage(method, _settings["ReportBackendUrl"] + "/logindetails/" + logindetail.id.ToString())
                                 {
                                     Content = content
                                 };
@@ -1002,7 +1004,7 @@ public class ReportService
 
                                                     method = new HttpMethod("PATCH");
 
-                                                    request = new HttpRequestMessage(method, "http://203.0.113.20:8000/logindetails/" + logindetail.id.ToString())
+                                                    request = new HttpRequestMessage(method, _settings["ReportBackendUrl"] + "/logindetails/" + logindetail.id.ToString())
                                                     {
                                                         Content = content
                                                     };
@@ -1048,7 +1050,7 @@ public class ReportService
             {
                 HttpResponseMessage response = new HttpResponseMessage();
                 response.EnsureSuccessStatusCode();
-                response = await client.GetAsync("http://203.0.113.20:8000/login?cdkey=" + CDKey);
+                response = await client.GetAsync(_settings["ReportBackendUrl"] + "/login?cdkey=" + CDKey);
                 if (response.StatusCode == System.Net.HttpStatusCode.OK)
                 {
 
@@ -1083,7 +1085,7 @@ public class ReportService
             {
                 HttpResponseMessage response = new HttpResponseMessage();
                 response.EnsureSuccessStatusCode();
-                response = await client.GetAsync("http://203.0.113.20:8000/reportdata?requeststatus=1&&companycode=" + CompanyName + "&&reporttype=" + transaction + "&&loginDetails=" + loginDetail.id.ToString());
+                response = await client.GetAsync(_settings["ReportBackendUrl"] + "/reportdata?requeststatus=1&&companycode=" + CompanyName + "&&reporttype=" + transaction + "&&loginDetails=" + loginDetail.id.ToString());
                 if (response.StatusCode == System.Net.HttpStatusCode.OK)
                 {
 
@@ -1134,7 +1136,7 @@ public class ReportService
                             {
                                 HttpResponseMessage response = new HttpResponseMessage();
                                 response.EnsureSuccessStatusCode();
-                                response = await client.PostAsync("http://203.0.113.20:8000/reportdata",
+                                response = await client.PostAsync(_settings["ReportBackendUrl"] + "/reportdata",
                                 new StringContent(json, System.Text.Encoding.UTF8, "application/json"));
                                 if (response.StatusCode == System.Net.HttpStatusCode.OK)
                                 {
