@@ -76,7 +76,7 @@ INSERT INTO tblEwayBill (ewayBillID,InvID,subSupplyType,docType,fromPincode,toGs
     <Fact>
     Public Sub MissingCredentialOrNonNumericIdEndsQuietly()
         Dim co = Company("Kerala-32", "E-Commerce")
-        For Each r In {RunExe(Prog, "Saveæ" & SqlServer & "æ" & co & "æ105"), Generate(co, "A105")}
+        For Each r In {RunExe(Prog, "Saveæ" & SqlServer & "æ" & co & "æ105æhttp://127.0.0.1:1/ewb~cid1æERP"), Generate(co, "A105")}
             Assert.Equal(0, r.Boxes)
             Assert.Equal(0, r.ExitCode)
             Assert.Empty(Directory.GetFileSystemEntries(r.WorkDir))
