@@ -46,14 +46,16 @@ namespace ServiceInstaller
 						}
 
 						// Quotes are stripped from the folder so it cannot close the binpath
-						// quoting early; an empty folder yields "\ReportUpload.exe".
-						psi0.Arguments = "create \"ReportUpload\" binpath=\"" + strArg2.Replace("\"", "") + "\\ReportUpload.exe\" start=auto";
+						// quoting early; an empty folder yields "\ReportUpload.exe". sc.exe takes
+						// each option as "name= value", with the space.
+						psi0.Arguments = "create \"ReportUpload\" binpath= \"" + strArg2.Replace("\"", "") + "\\ReportUpload.exe\" start= auto";
 						psi0.WindowStyle = ProcessWindowStyle.Normal;
 						psi0.UseShellExecute = true;
 
-						// The process is not awaited and its exit code is not read, so the message
-						// box appears even when the tool itself fails.
+						// The tool is awaited: a failing exit code is shown instead of success.
 						process0 = Process.Start(psi0);
+						process0.WaitForExit();
+						if (process0.ExitCode != 0) throw new Exception("sc.exe create failed with exit code " + process0.ExitCode + ".");
 
 						Interaction.MsgBox("Service installed.", MsgBoxStyle.Information);
 					}
@@ -81,6 +83,8 @@ namespace ServiceInstaller
 						psi1.UseShellExecute = true;
 
 						process1 = Process.Start(psi1);
+						process1.WaitForExit();
+						if (process1.ExitCode != 0) throw new Exception("NET START failed with exit code " + process1.ExitCode + ".");
 
 						Interaction.MsgBox("Service started.", MsgBoxStyle.Information);
 					}
@@ -126,6 +130,8 @@ namespace ServiceInstaller
 						psi2.UseShellExecute = true;
 
 						process2 = Process.Start(psi2);
+						process2.WaitForExit();
+						if (process2.ExitCode != 0) throw new Exception("sc.exe delete failed with exit code " + process2.ExitCode + ".");
 
 						Interaction.MsgBox("Service removed.", MsgBoxStyle.Information);
 					}
