@@ -253,12 +253,6 @@ public class ReportService
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
 
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
-
                                     if (responseString.Length >= 5)
                                     {
                                         if (responseString.Substring(0, 5) == "ERROR")
@@ -297,19 +291,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetSalesAsync(connectionString, logindetail, product.Sales, "VwMSSales", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, SalesUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -321,12 +303,6 @@ public class ReportService
                                     CurrentTransaction = "salesreturn";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -366,19 +342,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetSalesAsync(connectionString, logindetail, product.SalesReturn, "VwMSSales", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, SalesReturnUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -390,12 +354,6 @@ public class ReportService
                                     CurrentTransaction = "deliverynote";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -435,19 +393,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetSalesAsync(connectionString, logindetail, product.DeliveryNote, "VwMSStockJournal", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, DeliveryNoteUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -459,12 +405,6 @@ public class ReportService
                                     CurrentTransaction = "salesorder";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -504,19 +444,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetSalesAsync(connectionString, logindetail, product.SalesOrder, "VwMSOrder", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, SalesOrderUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -528,12 +456,6 @@ public class ReportService
                                     CurrentTransaction = "purchase";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -573,19 +495,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetPurchaseAsync(connectionString, logindetail, product.Purchase, "VwMSPurchase", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, PurchaseUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -597,12 +507,6 @@ public class ReportService
                                     CurrentTransaction = "purchasereturn";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -642,19 +546,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetPurchaseAsync(connectionString, logindetail, product.PurchaseReturn, "VwMSPurchase", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, PurchaseReturnUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -666,12 +558,6 @@ public class ReportService
                                     CurrentTransaction = "receiptnote";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -711,19 +597,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetPurchaseAsync(connectionString, logindetail, product.ReceiptNote, "VwMSStockJournal", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, ReceiptNoteUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -735,12 +609,6 @@ public class ReportService
                                     CurrentTransaction = "purchaseorder";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -780,19 +648,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetPurchaseAsync(connectionString, logindetail, product.PurchaseOrder, "VwMSOrder", blnNewSignUp);
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, PurchaseOrderUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -804,12 +660,6 @@ public class ReportService
                                     CurrentTransaction = "ledger";
                                     responseString = "";
                                     responseString = GetReportRequest(logindetail, CompanyName[i], CurrentTransaction).Result;
-
-                                    //wait for the api response
-                                    while (responseString == "")
-                                    {
-
-                                    }
 
                                     if (responseString.Length >= 5)
                                     {
@@ -849,19 +699,7 @@ public class ReportService
                                         {
                                             Result = "";
                                             Result = await GetLedgerAsync(connectionString, logindetail, product.Ledger, "VwLedgerBalance");
-
-                                            //wait for the api response
-                                            while (Result == "")
-                                            {
-
-                                            }
                                             ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, LedgerUniqueIDs, CurrentStatus);
-
-                                            //wait for the api response
-                                            while (ReturnString == "")
-                                            {
-
-                                            }
                                         }
                                     }
                                     else
@@ -874,19 +712,7 @@ public class ReportService
                                     {
                                         Result = "";
                                         Result = await GetStockAsync(connectionString, logindetail, product.Stock, "VwMSStock", blnNewSignUp);
-
-                                        //wait for the api response
-                                        while (Result == "")
-                                        {
-
-                                        }
                                         ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, StockUniqueIDs, CurrentStatus);
-
-                                        //wait for the api response
-                                        while (ReturnString == "")
-                                        {
-
-                                        }
                                     }
 
 
@@ -896,19 +722,7 @@ public class ReportService
                                     {
                                         Result = "";
                                         Result = await GetAnalysisAsync(connectionString, logindetail, product.Analysis, "VwMSAAnalysis");
-
-                                        //wait for the api response
-                                        while (Result == "")
-                                        {
-
-                                        }
                                         ReturnString += await UploadReportDataAsync(connectionString, Result, CompanyName[i], CurrentTransaction, logindetail, "", CurrentStatus);
-
-                                        //wait for the api response
-                                        while (ReturnString == "")
-                                        {
-
-                                        }
                                     }
 
                                 }
@@ -1059,7 +873,7 @@ public class ReportService
                 }
                 else
                 {
-                    ReturnString = "ERROR on fetching report requests. " + CompanyName + " upload failed; " + Environment.NewLine + " response StatusCode is " + response.StatusCode.ToString() + Environment.NewLine;
+                    ReturnString = "ERROR on fetching report requests. " + string.Join(", ", CompanyName.Where(c => !string.IsNullOrEmpty(c))) + " upload failed; " + Environment.NewLine + " response StatusCode is " + response.StatusCode.ToString() + Environment.NewLine;
                     return ReturnString;
 
                 }
@@ -1068,7 +882,7 @@ public class ReportService
         }
         catch (Exception ex1)
         {
-            ReturnString = "ERROR on report requests. " + CompanyName + " upload failed; " + Environment.NewLine + ex1.Message + Environment.NewLine;
+            ReturnString = "ERROR on report requests. " + string.Join(", ", CompanyName.Where(c => !string.IsNullOrEmpty(c))) + " upload failed; " + Environment.NewLine + ex1.Message + Environment.NewLine;
             return ReturnString;
         }
     }
@@ -1339,7 +1153,7 @@ public class ReportService
                              " FROM " +
                              ViewName +
 
-                             " Where " + strOldSignUp + " parentvchtypeid in (" + vchtypeids + ") and actiondate >= '" + StartDate.ToString("dd-MMM-yyyy") + "'  ";
+                             " Where " + strOldSignUp + " parentvchtypeid in (" + vchtypeids + ") and actiondate >= '" + StartDate.ToString("dd-MMM-yyyy", System.Globalization.CultureInfo.InvariantCulture) + "'  ";
         }
         try
         {
@@ -1526,7 +1340,7 @@ public class ReportService
                              " FROM " +
                              ViewName +
 
-                             " Where " + strOldSignUp + " parentvchtypeid in (" + vchtypeids + ") and actiondate >= '" + StartDate.ToString("dd-MMM-yyyy") + "'  ";
+                             " Where " + strOldSignUp + " parentvchtypeid in (" + vchtypeids + ") and actiondate >= '" + StartDate.ToString("dd-MMM-yyyy", System.Globalization.CultureInfo.InvariantCulture) + "'  ";
         }
         try
         {
@@ -1663,7 +1477,7 @@ public class ReportService
                              " FROM " +
                              ViewName +
 
-                             " Where invdate >= '" + StartDate.ToString("dd-MMM-yyyy") + "'  Group by VchType ";
+                             " Where invdate >= '" + StartDate.ToString("dd-MMM-yyyy", System.Globalization.CultureInfo.InvariantCulture) + "'  Group by VchType ";
         }
         try
         {

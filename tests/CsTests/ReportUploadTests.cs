@@ -39,16 +39,17 @@ public class ReportUploadTests
         File.WriteAllText(state, s.ToJsonString());
     }
 
-    /// <summary>Starts ReportUpload, waits for its first logged run, ends it; returns the log and what the backend kept.</summary>
-    (string Log, JsonNode Got) Run(string network = "SERVER", string backendPath = "")
+    /// <summary>Starts ReportUpload, waits for its first logged run, ends it; returns the log and what the backend kept.
+    /// The report backend stand-in answers unless another backend is given.</summary>
+    (string Log, JsonNode Got) Run(string network = "SERVER", string backendPath = "", string? backend = null)
     {
         _ = Dcs.Value;
         var dir = Harness.NewFolder();
         File.WriteAllText(Path.Combine(dir, @"C:\RALNEZOData\Settings\cloudSettings.ini"), $"NETWORK^^^{network}\nSERVERNAME^^^{Harness.SqlServer}\nCDKEY^^^{key}\nPRODUCT^^^ERP\nREPORTUPLOAD^^^{co}\n");
         var port = Harness.FreePort();
-        var stub = Harness.StartStub("web", "WebStubs", port, "report", "--port", port.ToString(), "--state", state);
+        var stub = backend == null ? Harness.StartStub("web", "WebStubs", port, "report", "--port", port.ToString(), "--state", state) : null;
         var psi = new ProcessStartInfo("dotnet", Path.Combine(Harness.Root, "003_AppWindowsService", "src", "bin", "Debug", "net10.0", "ReportUpload.dll")) { WorkingDirectory = dir, RedirectStandardOutput = true };
-        psi.Environment["ReportBackendUrl"] = $"http://127.0.0.1:{port}{backendPath}";
+        psi.Environment["ReportBackendUrl"] = backend ?? $"http://127.0.0.1:{port}{backendPath}";
         psi.Environment["DcsOnlineServer"] = Harness.SqlServer;
         psi.Environment["Logging__Console__FormatterName"] = "json";
         using var p = Process.Start(psi)!;
@@ -60,7 +61,7 @@ public class ReportUploadTests
                 if (line.Contains("\"App.WindowsService.Worker\"")) return (JsonNode.Parse(line)!["Message"]!.ToString(), JsonNode.Parse(File.ReadAllText(state))!);
             }
         }
-        finally { p.Kill(); stub.Kill(); stub.WaitForExit(); }
+        finally { p.Kill(); stub?.Kill(); stub?.WaitForExit(); }
     }
 
     static string[] Patches(JsonNode got) => got["patches"]?.AsArray().Select(p => p!["id"] + "=" + p["body"]!["paidstatus"]).ToArray() ?? [];
@@ -140,5 +141,27 @@ public class ReportUploadTests
         Assert.Contains("ERROR on fetching report requests.", log);
         Assert.Contains("NotFound", log);
         Assert.Empty(Patches(got));
+    }
+
+    [Fact]
+    public void EmptyAnswerToAReportRequestCountsAsNoRequest()
+    {
+        var port = Harness.FreePort();
+        using var api = new System.Net.HttpListener();
+        api.Prefixes.Add($"http://127.0.0.1:{port}/");
+        api.Start();
+        var logins = JsonNode.Parse(File.ReadAllText(state))!["logins"]!.ToJsonString();
+        _ = Task.Run(() =>
+        {
+            while (true)
+            {
+                var c = api.GetContext();
+                using var w = new StreamWriter(c.Response.OutputStream);
+                w.Write(c.Request.Url!.AbsolutePath == "/login" ? logins : "");
+            }
+        });
+        var (log, _) = Run(backend: $"http://127.0.0.1:{port}");
+        Assert.Contains("No request for sales", log);
+        Assert.Contains("No request for ledger", log);
     }
 }
