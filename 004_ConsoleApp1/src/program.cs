@@ -80,7 +80,7 @@ namespace ConsoleApp1
 
                         string strJSON1 = Newtonsoft.Json.JsonConvert.SerializeObject(ReportData1);
                         var method1 = new HttpMethod("PATCH");
-                        var client1 = new HttpClient();
+                        using var client1 = new HttpClient();
 
                         #region String Modulation
                         // The payload is serialized as a one-element list. Removing the first and
@@ -101,7 +101,7 @@ namespace ConsoleApp1
                         // The numeric id goes into the path, so the PATCH targets only this
                         // device's login record.
                         request = new HttpRequestMessage(method1, System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/logindetails/" + id + "") { Content = content };
-                        var response1 = await client1.SendAsync(request);
+                        using var response1 = await client1.SendAsync(request);
                         responseString1 = await response1.Content.ReadAsStringAsync();
                         #endregion
 
@@ -109,7 +109,7 @@ namespace ConsoleApp1
                         List<clsReportData> ReportData = new List<clsReportData>();
                         clsReportData Report = new clsReportData();
 
-                        var client = new HttpClient();
+                        using var client = new HttpClient();
                         var ostr1 = "";
                         content = new StringContent(ostr1, Encoding.UTF8, "application/json");
                         var method = new HttpMethod("POST");
@@ -296,7 +296,7 @@ namespace ConsoleApp1
                         request = new HttpRequestMessage(method, System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/reportdata") { Content = content };
                         // Each device results in two requests, first the PATCH and then this POST.
                         // This repeats for every device in the argument.
-                        var response = await client.PostAsync(System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/reportdata", content);
+                        using var response = await client.PostAsync(System.Configuration.ConfigurationManager.AppSettings["ReportApiUrl"] + "/reportdata", content);
                         responseString = await response.Content.ReadAsStringAsync();
                         
                         #endregion
