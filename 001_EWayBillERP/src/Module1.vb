@@ -55,7 +55,7 @@ Module Module1
     ''' Expects one argument made of fields joined by "æ". In order: action ("Generate" or
     ''' "Save"), SQL Server name, company database name, invoice id, an optional credential
     ''' string, and an optional software type. Fewer than four fields throws, and the outer
-    ''' Catch ends the run with no message.
+    ''' Catch ends the run showing the error.
     ''' </summary>
     Sub main(args() As String)
 
@@ -73,7 +73,7 @@ Module Module1
             SqlServerName = Simpl(1).ToString
             ComnyCode = Simpl(2).ToString
             ' The string is converted implicitly to Long. A non-numeric id throws here, and
-            ' the run ends silently through the outer Catch.
+            ' the outer Catch shows the error and ends the run.
             InvId = Simpl(3).ToString
             ' Fields 4 and 5 are optional. A missing index throws IndexOutOfRange, which is
             ' turned into an empty string.
@@ -275,6 +275,11 @@ FROM    tblEwayBill where InvID =" & CStr(InvId) & "")
                             Catch ex As Exception
 
                             End Try
+                            Try
+                                transMode = dt.Rows(j).Item("transMode")
+                            Catch ex As Exception
+
+                            End Try
                         Next
                     End If
                     ' Ends up holding the HSN code of the last item row read, and is copied
@@ -349,7 +354,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             obBill.FromGSTIN = mCompanyGSTIN
                             obBill.FromTrdName = mCompanyName
                             obBill.FromAddr1 = mCompanyAddr1
-                            obBill.FromAddr2 = mCompanyAddr2
+                            obBill.FromAddr2 = fromAddr2
                             obBill.FromPlace = mCompanyPlace
                             obBill.FromPincode = fromPincode
                             ' Trim removes the spaces that a "State - 32" style value leaves
@@ -469,7 +474,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                 ElseIf TrType = "Save" Then
 
                     ' An empty Url, when no credential field was passed, makes
-                    ' WebRequest.Create throw, and the run ends silently.
+                    ' WebRequest.Create throw, and the outer Catch shows the error.
                     Dim sendurl As String = Url
                     Dim httpWebRequest = DirectCast(WebRequest.Create(sendurl), HttpWebRequest)
                     httpWebRequest.Method = "POST"
@@ -491,6 +496,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
 
                     Dim stream As Stream = httpWebRequest.GetRequestStream()
                     stream.Write(data, 0, data.Length)
+                    stream.Close()
                     ' GetResponse throws a WebException for error status codes, so only a
                     ' successful reply reaches the message box.
                     Dim response = DirectCast(httpWebRequest.GetResponse(), HttpWebResponse)
@@ -668,6 +674,11 @@ FROM    tblEwayBill where InvID =" & CStr(InvId) & "")
                             Catch ex As Exception
 
                             End Try
+                            Try
+                                transMode = dt.Rows(j).Item("transMode")
+                            Catch ex As Exception
+
+                            End Try
                         Next
                     End If
                     Dim mainHsnCode As Long = 0
@@ -738,7 +749,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             obBill.FromGSTIN = mCompanyGSTIN
                             obBill.FromTrdName = mCompanyName
                             obBill.FromAddr1 = mCompanyAddr1
-                            obBill.FromAddr2 = mCompanyAddr2
+                            obBill.FromAddr2 = fromAddr2
                             obBill.FromPlace = mCompanyPlace
                             ' BillList.FromPincode is an Integer, so the string read from
                             ' tblEwayBill is converted here, and a non-numeric pincode throws
@@ -868,6 +879,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
 
                     Dim stream As Stream = httpWebRequest.GetRequestStream()
                     stream.Write(data, 0, data.Length)
+                    stream.Close()
                     Dim response = DirectCast(httpWebRequest.GetResponse(), HttpWebResponse)
                     Debug.Print(response.StatusDescription)
 
@@ -886,7 +898,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message, MsgBoxStyle.Information)
         End Try
 
     End Sub

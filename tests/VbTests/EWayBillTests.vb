@@ -11,7 +11,7 @@ INSERT INTO tblItemMaster (ItemID,ItemName,Unit,HSNID) VALUES (2,'Sugar','KG',17
 INSERT INTO tblSales (InvId,InvNo,InvDate,VchTypeID,VchType,BillType,NetAmount,CGSTTotal,SGSTTotal,IGSTTotal,CessOnTax,OtherExpense,RoundOff,BillAmt) VALUES (105,'S105','2026-03-15',1,'Sales','" & billType & "',1000,25,25,0,10,50,-0.4,1109.6);
 INSERT INTO tblsalesItem (InvID,SlNo,ItemID,Qty,ITaxableAmount,SGSTTaxPer,CGSTTaxPer,IGSTTaxPer,ICessOnTax) VALUES (105,1,1,2,600,2.5,2.5,0,1);
 INSERT INTO tblsalesItem (InvID,SlNo,ItemID,Qty,ITaxableAmount,SGSTTaxPer,CGSTTaxPer,IGSTTaxPer,ICessOnTax) VALUES (105,2,2,3,400,2.5,2.5,0,0);
-INSERT INTO tblEwayBill (ewayBillID,InvID,subSupplyType,docType,fromPincode,toGstin,Placeofconsignee,Pincodeoftheconsignee,toStateCode,transDistance,vehicleNo) VALUES (1,105,'1','INV','682001','32BBBCS5678B1Z2','Thrissur','680001','32',75,'KL07AB1234')")
+INSERT INTO tblEwayBill (ewayBillID,InvID,subSupplyType,docType,fromPincode,toGstin,Placeofconsignee,Pincodeoftheconsignee,toStateCode,transMode,transDistance,vehicleNo) VALUES (1,105,'1','INV','682001','32BBBCS5678B1Z2','Thrissur','680001','32',2,75,'KL07AB1234')")
         Return co
     End Function
 
@@ -39,14 +39,14 @@ INSERT INTO tblEwayBill (ewayBillID,InvID,subSupplyType,docType,fromPincode,toGs
     <Fact>
     Public Sub ErpInvoiceGivesOneBillWithBothItems()
         Dim b = Bills(Generate(Company("Kerala-32", "E-Commerce"))).Single()
-        Assert.Equal({"32AAACR1234A1Z5", "32", "O", "15/03/2026", "Thrissur", "680001", "10", "49.6"}, Vals(b, "UserGSTIN", "FromStatecode", "SupplyType", "DocDate", "toPlace", "toPincode", "CessValue", "OthVal"))
+        Assert.Equal({"32AAACR1234A1Z5", "32", "O", "15/03/2026", "Thrissur", "680001", "2", "10", "49.6"}, Vals(b, "UserGSTIN", "FromStatecode", "SupplyType", "DocDate", "toPlace", "toPincode", "transMode", "CessValue", "OthVal"))
         Assert.Equal({"Rice", "Sugar"}, b("ItemList").Select(Function(i) i("ProductName").ToString()))
     End Sub
 
     <Fact>
     Public Sub ECommerceInvoiceGivesOneBillFromItsOwnQuery()
         Dim b = Bills(Generate(Company("Kerala-32", "E commerce"), soft:="ECOM")).Single()
-        Assert.Equal({"32AAACR1234A1Z5", "O", "S105", "Thrissur", "680001", "10", "1109.6"}, Vals(b, "FromGSTIN", "SupplyType", "DocNo", "toPlace", "toPincode", "CessValue", "totInvValue"))
+        Assert.Equal({"32AAACR1234A1Z5", "O", "S105", "Thrissur", "680001", "2", "10", "1109.6"}, Vals(b, "FromGSTIN", "SupplyType", "DocNo", "toPlace", "toPincode", "transMode", "CessValue", "totInvValue"))
         Assert.Equal(2, b("ItemList").Count())
     End Sub
 
@@ -74,10 +74,10 @@ INSERT INTO tblEwayBill (ewayBillID,InvID,subSupplyType,docType,fromPincode,toGs
     End Sub
 
     <Fact>
-    Public Sub MissingCredentialOrNonNumericIdEndsQuietly()
+    Public Sub MissingCredentialOrNonNumericIdShowsTheErrorAndWritesNothing()
         Dim co = Company("Kerala-32", "E-Commerce")
         For Each r In {RunExe(Prog, "Saveæ" & SqlServer & "æ" & co & "æ105æhttp://127.0.0.1:1/ewb~cid1æERP"), Generate(co, "A105")}
-            Assert.Equal(0, r.Boxes)
+            Assert.Equal(1, r.Boxes)
             Assert.Equal(0, r.ExitCode)
             Assert.Empty(Directory.GetFileSystemEntries(r.WorkDir))
         Next
