@@ -101,25 +101,24 @@ Partial Public Module ModuleAPI
                         totAmt1 = Convert.ToDecimal(reader("totAmt"))
 
                         '' Use itemSeq or another unique identifier for each item
-                        Dim jsonItem As String = "{" & vbCrLf & "                ""itemSeq"": " & itemSeq & "," & vbCrLf & "                ""itemCd"": """ & itemCd & ""","
-                        jsonItem += vbCrLf & "                ""itemClsCd"": """ & itemClsCd & ""","
-                        jsonItem += vbCrLf & "                ""itemNm"": """ & itemNm & ""","
-                        jsonItem += vbCrLf & "                ""pkgUnitCd"": """ & pkgUnitCd & ""","
+                        Dim jsonItem As String = "{" & vbCrLf & "                ""itemSeq"": " & itemSeq & "," & vbCrLf & "                ""itemCd"": " & JsonConvert.ToString(itemCd) & ","
+                        jsonItem += vbCrLf & "                ""itemClsCd"": " & JsonConvert.ToString(itemClsCd) & ","
+                        jsonItem += vbCrLf & "                ""itemNm"": " & JsonConvert.ToString(itemNm) & ","
+                        jsonItem += vbCrLf & "                ""pkgUnitCd"": " & JsonConvert.ToString(pkgUnitCd) & ","
                         jsonItem += vbCrLf & "                ""pkg"": " & pkg & ","
-                        jsonItem += vbCrLf & "                ""qtyUnitCd"": """ & qtyUnitCd & ""","
+                        jsonItem += vbCrLf & "                ""qtyUnitCd"": " & JsonConvert.ToString(qtyUnitCd) & ","
                         jsonItem += vbCrLf & "                ""qty"": " & qty & ","
-                        ' Decimals are concatenated through the current culture's formatting. A
-                        ' '.' decimal separator is needed for these to read as JSON numbers,
-                        ' because under a ',' culture 12.5 is written 12,5.
-                        jsonItem += vbCrLf & "                ""prc"": " & prc & ","
-                        jsonItem += vbCrLf & "                ""splyAmt"": " & splyAmt & ","
-                        jsonItem += vbCrLf & "                ""taxblAmt"": " & taxblAmt & ","
-                        jsonItem += vbCrLf & "                ""vatCatCd"": """ & vatCatCd & ""","
-                        jsonItem += vbCrLf & "                ""taxAmt"": " & taxAmt & ","
+                        ' Text is written as an escaped JSON string and decimals in invariant
+                        ' form, so a quote in a name or a ',' culture keeps the body valid JSON.
+                        jsonItem += vbCrLf & "                ""prc"": " & JsonConvert.ToString(prc) & ","
+                        jsonItem += vbCrLf & "                ""splyAmt"": " & JsonConvert.ToString(splyAmt) & ","
+                        jsonItem += vbCrLf & "                ""taxblAmt"": " & JsonConvert.ToString(taxblAmt) & ","
+                        jsonItem += vbCrLf & "                ""vatCatCd"": " & JsonConvert.ToString(vatCatCd) & ","
+                        jsonItem += vbCrLf & "                ""taxAmt"": " & JsonConvert.ToString(taxAmt) & ","
 
-                        jsonItem += vbCrLf & "                ""totDcAmt"": " & totDcAmt & ","
+                        jsonItem += vbCrLf & "                ""totDcAmt"": " & JsonConvert.ToString(totDcAmt) & ","
 
-                        jsonItem += vbCrLf & "                ""totAmt"": " & totAmt1 & vbCrLf & "            }"
+                        jsonItem += vbCrLf & "                ""totAmt"": " & JsonConvert.ToString(totAmt1) & vbCrLf & "            }"
                         allItemList.Add(jsonItem)
 
                         ' The header fields and sarNo are overwritten on every row, so the body
@@ -134,19 +133,19 @@ Partial Public Module ModuleAPI
                     Dim json As String = "{" & vbCrLf &
                         "           ""tpin"": """ & tpin & """," & vbCrLf &
                         "            ""bhfId"": """ & bhfId & """," & vbCrLf &
-                        "            ""sarNo"": """ & Sarno & """," & vbCrLf &
+                        "            ""sarNo"": " & JsonConvert.ToString(Sarno) & "," & vbCrLf &
                         "            ""orgSarNo"": " & orgSarNo & "," & vbCrLf &
                         "            ""regTyCd"": """ & regTyCd & """," & vbCrLf &
-                        "            ""custTpin"": """ & custTpin & """," & vbCrLf &
-                        "            ""custNm"": """ & custNm & """," & vbCrLf &
-                        "            ""custBhfId"": """ & custBhfId & """," & vbCrLf &
-                        "            ""sarTyCd"": """ & sarTyCd & """," & vbCrLf &
+                        "            ""custTpin"": " & JsonConvert.ToString(custTpin) & "," & vbCrLf &
+                        "            ""custNm"": " & JsonConvert.ToString(custNm) & "," & vbCrLf &
+                        "            ""custBhfId"": " & JsonConvert.ToString(custBhfId) & "," & vbCrLf &
+                        "            ""sarTyCd"": " & JsonConvert.ToString(sarTyCd) & "," & vbCrLf &
                         "            ""ocrnDt"": """ & ocrnDt & """," & vbCrLf &
                         "            ""totItemCnt"": " & totItemCnt & "," & vbCrLf &
-                        "            ""totTaxblAmt"": " & totTaxblAmt & "," & vbCrLf &
-                        "            ""totTaxAmt"": " & totTaxAmt & "," & vbCrLf &
-                        "            ""totAmt"": " & totAmt & "," & vbCrLf &
-                        "            ""remark"": """ & remark & """," & vbCrLf &
+                        "            ""totTaxblAmt"": " & JsonConvert.ToString(totTaxblAmt) & "," & vbCrLf &
+                        "            ""totTaxAmt"": " & JsonConvert.ToString(totTaxAmt) & "," & vbCrLf &
+                        "            ""totAmt"": " & JsonConvert.ToString(totAmt) & "," & vbCrLf &
+                        "            ""remark"": " & JsonConvert.ToString(remark) & "," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"":""" & strUserName & """," & vbCrLf &
                         "            ""modrNm"":""" & strUserName & """," & vbCrLf &
@@ -190,11 +189,9 @@ Partial Public Module ModuleAPI
                         End If
 
                         ' The invoice number is embedded as a SQL literal with single quotes
-                        ' doubled, so O'Brien becomes O''Brien. CDec needs a numeric invoice
-                        ' number. A non-numeric one throws here, after the POST has already been
-                        ' sent, and the Catch below only writes to the console, so no result is
-                        ' stored.
-                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", CDec(spplrInvcNo))
+                        ' doubled, so O'Brien becomes O''Brien. Val gives the unused CustId
+                        ' argument, so an invoice number with letters is stored too.
+                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", Val(spplrInvcNo))
                     End Using
                     ' Shows the raw response of the last request sent in this block, which is the
                     ' retry's response when a retry happened.
@@ -234,7 +231,7 @@ Partial Public Module ModuleAPI
                         ' The same rounding applies to rsdQty: 2.5 is sent as 2.
                         qty = Convert.ToInt32(reader("rsdQty"))
                         Dim jsonItem As String = "{" & vbCrLf &
-                            "                ""itemCd"": """ & itemCd & """," & vbCrLf &
+                            "                ""itemCd"": " & JsonConvert.ToString(itemCd) & "," & vbCrLf &
                             "                ""rsdQty"": " & qty & vbCrLf &
                             "            }"
 
@@ -263,7 +260,7 @@ Partial Public Module ModuleAPI
                         data = response.Content.ReadAsStringAsync().Result
                         ' Writes to the *Update columns, so the master-stock response sits beside
                         ' the stock-items result rather than over it.
-                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", CDec(spplrInvcNo))
+                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", Val(spplrInvcNo))
 
 
                     End Using
@@ -371,22 +368,22 @@ Partial Public Module ModuleAPI
                         totAmt1 = Convert.ToDecimal(reader("totAmt"))
 
                         '' Use itemSeq or another unique identifier for each item
-                        Dim jsonItem As String = "{" & vbCrLf & "                ""itemSeq"": " & itemSeq & "," & vbCrLf & "                ""itemCd"": """ & itemCd & ""","
-                        jsonItem += vbCrLf & "                ""itemClsCd"": """ & itemClsCd & ""","
-                        jsonItem += vbCrLf & "                ""itemNm"": """ & itemNm & ""","
-                        jsonItem += vbCrLf & "                ""pkgUnitCd"": """ & pkgUnitCd & ""","
+                        Dim jsonItem As String = "{" & vbCrLf & "                ""itemSeq"": " & itemSeq & "," & vbCrLf & "                ""itemCd"": " & JsonConvert.ToString(itemCd) & ","
+                        jsonItem += vbCrLf & "                ""itemClsCd"": " & JsonConvert.ToString(itemClsCd) & ","
+                        jsonItem += vbCrLf & "                ""itemNm"": " & JsonConvert.ToString(itemNm) & ","
+                        jsonItem += vbCrLf & "                ""pkgUnitCd"": " & JsonConvert.ToString(pkgUnitCd) & ","
                         jsonItem += vbCrLf & "                ""pkg"": " & pkg & ","
-                        jsonItem += vbCrLf & "                ""qtyUnitCd"": """ & qtyUnitCd & ""","
+                        jsonItem += vbCrLf & "                ""qtyUnitCd"": " & JsonConvert.ToString(qtyUnitCd) & ","
                         jsonItem += vbCrLf & "                ""qty"": " & qty & ","
-                        jsonItem += vbCrLf & "                ""prc"": " & prc & ","
-                        jsonItem += vbCrLf & "                ""splyAmt"": " & splyAmt & ","
-                        jsonItem += vbCrLf & "                ""taxblAmt"": " & taxblAmt & ","
-                        jsonItem += vbCrLf & "                ""vatCatCd"": """ & vatCatCd & ""","
-                        jsonItem += vbCrLf & "                ""taxAmt"": " & taxAmt & ","
+                        jsonItem += vbCrLf & "                ""prc"": " & JsonConvert.ToString(prc) & ","
+                        jsonItem += vbCrLf & "                ""splyAmt"": " & JsonConvert.ToString(splyAmt) & ","
+                        jsonItem += vbCrLf & "                ""taxblAmt"": " & JsonConvert.ToString(taxblAmt) & ","
+                        jsonItem += vbCrLf & "                ""vatCatCd"": " & JsonConvert.ToString(vatCatCd) & ","
+                        jsonItem += vbCrLf & "                ""taxAmt"": " & JsonConvert.ToString(taxAmt) & ","
 
-                        jsonItem += vbCrLf & "                ""totDcAmt"": " & totDcAmt & ","
+                        jsonItem += vbCrLf & "                ""totDcAmt"": " & JsonConvert.ToString(totDcAmt) & ","
 
-                        jsonItem += vbCrLf & "                ""totAmt"": " & totAmt1 & vbCrLf & "            }"
+                        jsonItem += vbCrLf & "                ""totAmt"": " & JsonConvert.ToString(totAmt1) & vbCrLf & "            }"
                         allItemList.Add(jsonItem)
 
                         Sarno = reader("sarNo").ToString()
@@ -396,19 +393,19 @@ Partial Public Module ModuleAPI
                     Dim json As String = "{" & vbCrLf &
                         "           ""tpin"": """ & tpin & """," & vbCrLf &
                         "            ""bhfId"": """ & bhfId & """," & vbCrLf &
-                        "            ""sarNo"": """ & Sarno & """," & vbCrLf &
+                        "            ""sarNo"": " & JsonConvert.ToString(Sarno) & "," & vbCrLf &
                         "            ""orgSarNo"": " & orgSarNo & "," & vbCrLf &
                         "            ""regTyCd"": """ & regTyCd & """," & vbCrLf &
-                        "            ""custTpin"": """ & custTpin & """," & vbCrLf &
-                        "            ""custNm"": """ & custNm & """," & vbCrLf &
-                        "            ""custBhfId"": """ & custBhfId & """," & vbCrLf &
-                        "            ""sarTyCd"": """ & sarTyCd & """," & vbCrLf &
+                        "            ""custTpin"": " & JsonConvert.ToString(custTpin) & "," & vbCrLf &
+                        "            ""custNm"": " & JsonConvert.ToString(custNm) & "," & vbCrLf &
+                        "            ""custBhfId"": " & JsonConvert.ToString(custBhfId) & "," & vbCrLf &
+                        "            ""sarTyCd"": " & JsonConvert.ToString(sarTyCd) & "," & vbCrLf &
                         "            ""ocrnDt"": """ & ocrnDt & """," & vbCrLf &
                         "            ""totItemCnt"": " & totItemCnt & "," & vbCrLf &
-                        "            ""totTaxblAmt"": " & totTaxblAmt & "," & vbCrLf &
-                        "            ""totTaxAmt"": " & totTaxAmt & "," & vbCrLf &
-                        "            ""totAmt"": " & totAmt & "," & vbCrLf &
-                        "            ""remark"": """ & remark & """," & vbCrLf &
+                        "            ""totTaxblAmt"": " & JsonConvert.ToString(totTaxblAmt) & "," & vbCrLf &
+                        "            ""totTaxAmt"": " & JsonConvert.ToString(totTaxAmt) & "," & vbCrLf &
+                        "            ""totAmt"": " & JsonConvert.ToString(totAmt) & "," & vbCrLf &
+                        "            ""remark"": " & JsonConvert.ToString(remark) & "," & vbCrLf &
                         "            ""regrId"": """ & strUserid & """," & vbCrLf &
                         "            ""regrNm"":""" & strUserName & """," & vbCrLf &
                         "            ""modrNm"":""" & strUserName & """," & vbCrLf &
@@ -441,9 +438,8 @@ Partial Public Module ModuleAPI
                         End If
 
                         ' Records the response in the same columns as the stock-items post in
-                        ' FnUpdateStock. The same numeric requirement on the invoice number
-                        ' applies.
-                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", CDec(spplrInvcNo))
+                        ' FnUpdateStock.
+                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", Val(spplrInvcNo))
                     End Using
                 End Using
             Catch ex As Exception
@@ -473,7 +469,7 @@ Partial Public Module ModuleAPI
                         itemCd = reader("itemCd").ToString()
                         qty = Convert.ToInt32(reader("rsdQty"))
                         Dim jsonItem As String = "{" & vbCrLf &
-                            "                ""itemCd"": """ & itemCd & """," & vbCrLf &
+                            "                ""itemCd"": " & JsonConvert.ToString(itemCd) & "," & vbCrLf &
                             "                ""rsdQty"": " & qty & vbCrLf &
                             "            }"
 
@@ -500,7 +496,7 @@ Partial Public Module ModuleAPI
                         data = response.Content.ReadAsStringAsync().Result
                         ' Uses the same *Update columns as FnUpdateStock, so whichever method runs
                         ' last decides the stored master-stock result.
-                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", CDec(spplrInvcNo))
+                        FnUpdateResultstaus(data, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" + spplrInvcNo.Replace("'", "''") + "'", Val(spplrInvcNo))
 
 
                     End Using

@@ -95,24 +95,24 @@ Partial Public Module ModuleAPI
                         totDcAmt = Convert.ToDecimal(reader("totDcAmt"))
                         totAmt1 = Convert.ToDecimal(reader("totAmt"))
 
-                        ' JSON is built by string concatenation. Strings are placed between quotes
-                        ' as read, and numbers are placed bare.
+                        ' JSON is built by string concatenation. Text is placed as an escaped JSON
+                        ' string, and numbers are placed bare, decimals in invariant form.
                         stockItem = "{
                 " & """itemSeq"": " & itemSeq & ",
-                " & """itemCd"": """ & itemCd & """,
-                " & """itemClsCd"": """ & itemClsCd & """,
-                " & """itemNm"": """ & itemNm & """,
-                " & """pkgUnitCd"": """ & pkgUnitCd & """,
+                " & """itemCd"": " & JsonConvert.ToString(itemCd) & ",
+                " & """itemClsCd"": " & JsonConvert.ToString(itemClsCd) & ",
+                " & """itemNm"": " & JsonConvert.ToString(itemNm) & ",
+                " & """pkgUnitCd"": " & JsonConvert.ToString(pkgUnitCd) & ",
                 " & """pkg"": " & pkg & ",
-                " & """qtyUnitCd"": """ & qtyUnitCd & """,
+                " & """qtyUnitCd"": " & JsonConvert.ToString(qtyUnitCd) & ",
                 " & """qty"": " & qty & ",
-                " & """prc"": " & prc & ",
-                " & """splyAmt"": " & splyAmt & ",
-                " & """taxblAmt"": " & taxblAmt & ",
-                " & """vatCatCd"": """ & vatCatCd & """,
-                " & """taxAmt"": " & taxAmt & ",
-                " & """totDcAmt"": " & totDcAmt & ",
-                " & """totAmt"": " & totAmt1 & "
+                " & """prc"": " & JsonConvert.ToString(prc) & ",
+                " & """splyAmt"": " & JsonConvert.ToString(splyAmt) & ",
+                " & """taxblAmt"": " & JsonConvert.ToString(taxblAmt) & ",
+                " & """vatCatCd"": " & JsonConvert.ToString(vatCatCd) & ",
+                " & """taxAmt"": " & JsonConvert.ToString(taxAmt) & ",
+                " & """totDcAmt"": " & JsonConvert.ToString(totDcAmt) & ",
+                " & """totAmt"": " & JsonConvert.ToString(totAmt1) & "
             }"
 
                         stockItemList1.Add(stockItem)
@@ -120,19 +120,19 @@ Partial Public Module ModuleAPI
                     Dim requestBody1 = "{
            " & """tpin"": """ & tpin & """,
             " & """bhfId"": """ & bhfId & """,
-            " & """sarNo"": """ & sarNo & """,
+            " & """sarNo"": " & JsonConvert.ToString(sarNo) & ",
             " & """orgSarNo"": " & orgSarNo & ",
             " & """regTyCd"": """ & regTyCd & """,
-            " & """custTpin"": """ & custTpin & """,
-            " & """custNm"": """ & custNm & """,
-            " & """custBhfId"": """ & custBhfId & """,
-            " & """sarTyCd"": """ & sarTyCd & """,
+            " & """custTpin"": " & JsonConvert.ToString(custTpin) & ",
+            " & """custNm"": " & JsonConvert.ToString(custNm) & ",
+            " & """custBhfId"": " & JsonConvert.ToString(custBhfId) & ",
+            " & """sarTyCd"": " & JsonConvert.ToString(sarTyCd) & ",
             " & """ocrnDt"": """ & ocrnDt & """,
             " & """totItemCnt"": " & totItemCnt & ",
-            " & """totTaxblAmt"": " & totTaxblAmt & ",
-            " & """totTaxAmt"": " & totTaxAmt & ",
-            " & """totAmt"": " & totAmt & ",
-            " & """remark"": """ & remark & """,
+            " & """totTaxblAmt"": " & JsonConvert.ToString(totTaxblAmt) & ",
+            " & """totTaxAmt"": " & JsonConvert.ToString(totTaxAmt) & ",
+            " & """totAmt"": " & JsonConvert.ToString(totAmt) & ",
+            " & """remark"": " & JsonConvert.ToString(remark) & ",
             " & """regrId"": """ & strUserid & """,
             " & """regrNm"":""" & strUserName & """,
             " & """modrNm"":""" & strUserName & """,
@@ -171,7 +171,7 @@ Partial Public Module ModuleAPI
                         ' Single quotes in the invoice number are doubled so it stays one SQL
                         ' string literal. This reply goes to the result columns, while the second
                         ' step writes to the ...Update columns, so neither overwrites the other.
-                        FnUpdateResultstaus(apiResponseMessageStockSave, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" & If(spplrInvcNo, "").Replace("'", "''") & "'", spplrInvcNo)
+                        FnUpdateResultstaus(apiResponseMessageStockSave, "UPDATE TblTransPurchaseSaleInfo SET resultDt = @resultDt, resultMsg = @resultMsg ,resultCd = @resultCd, data = @data WHERE spplrInvcNo = '" & If(spplrInvcNo, "").Replace("'", "''") & "'", Val(spplrInvcNo))
 
                     End Using
                     ' The message box is modal, so the second step does not start until the user
@@ -211,7 +211,7 @@ Partial Public Module ModuleAPI
                         ' A NULL qty throws here and skips the stock-master post.
                         rsdQty = Convert.ToInt32(reader("rsdQty"))
                         stockItem = "{
-                " & """itemCd"": """ & itemCd & """,
+                " & """itemCd"": " & JsonConvert.ToString(itemCd) & ",
                 " & """rsdQty"": " & rsdQty & "
             }"
 
@@ -238,7 +238,7 @@ Partial Public Module ModuleAPI
                         apiResponseMessageStockMsSave = response.Content.ReadAsStringAsync().Result
                         ' The invoice number is quoted the same way as in the first step, but this
                         ' reply is stored in the ...Update columns.
-                        FnUpdateResultstaus(apiResponseMessageStockMsSave, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" & If(spplrInvcNo, "").Replace("'", "''") & "'", spplrInvcNo)
+                        FnUpdateResultstaus(apiResponseMessageStockMsSave, "UPDATE TblTransPurchaseSaleInfo SET resultDtUpdate = @resultDt, resultMsgUpdate = @resultMsg ,resultCdUpdate = @resultCd, dataUpdate = @data WHERE spplrInvcNo = '" & If(spplrInvcNo, "").Replace("'", "''") & "'", Val(spplrInvcNo))
 
                     End Using
                     MessageBox.Show(apiResponseMessageStockMsSave)

@@ -37,7 +37,7 @@ Partial Public Module ModuleAPI
                 getDocType = "BOE"
             ElseIf iDocType = EnumDocType.enumDTDeliveryChellan Then
                 getDocType = "CHL"
-            ElseIf iDocType = EnumDocType.enumDTDeliveryChellan Then
+            ElseIf iDocType = EnumDocType.enumDTOthers Then
                 getDocType = "OTH"
             End If
 

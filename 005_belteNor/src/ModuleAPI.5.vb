@@ -147,9 +147,9 @@ Partial Public Module ModuleAPI
     Public Class getewaybillbyirn1
         Public Property success As String
         Public Property message As String
-        Public Property result As ewaybyirndetails
+        Public Property result As ewaybyirndetails1
         Sub New()
-            Me.result = New ewaybyirndetails()
+            Me.result = New ewaybyirndetails1()
         End Sub
     End Class
 

@@ -226,6 +226,7 @@ FROM tblsalesItem I INNER JOIN VWSTOCKQTY S ON I.ItemID = S.ITEMID WHERE i.InvID
             End If
             Return parsedDate.ToString("yyyyMMdd")
         Catch
+            Return DateTime.Today.ToString("yyyyMMdd")
         End Try
     End Function
 
@@ -270,7 +271,7 @@ FROM tblsalesItem I INNER JOIN VWSTOCKQTY S ON I.ItemID = S.ITEMID WHERE i.InvID
             Console.WriteLine("No 'bhflist' array found in the JSON.")
             Return
         End If
-        Dim connectionString As String = "Data Source=YOUR_SERVER;Initial Catalog=YOUR_DATABASE;Integrated Security=True"
+        Dim connectionString As String = con
         Using connection As New SqlConnection(connectionString)
             connection.Open()
             For Each item As JObject In bhfList
@@ -370,6 +371,7 @@ FROM tblsalesItem I INNER JOIN VWSTOCKQTY S ON I.ItemID = S.ITEMID WHERE i.InvID
             End Using
         Catch ex As Exception
             Console.WriteLine("An error occurred: " & ex.Message)
+            Throw
         End Try
     End Sub
 

@@ -97,9 +97,9 @@ Public Module Harness
 
     ''' <summary>
     ''' Runs a net48 program under Mono in its own working folder and its own Xvfb display, and
-    ''' presses Enter whenever a window is up, until the program ends.
+    ''' presses Enter whenever a window is up, until the program ends; lang sets its culture (LANG).
     ''' </summary>
-    Public Function RunExe(exePath As String, arg As String, Optional workDir As String = Nothing) As RunResult
+    Public Function RunExe(exePath As String, arg As String, Optional workDir As String = Nothing, Optional lang As String = Nothing) As RunResult
         Dim r As New RunResult With {.WorkDir = If(workDir, NewFolder())}
         ' -noreset: else the server resets when its last client (xdotool) leaves, and a program starting then finds no display.
         Dim xvfb = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24 -nolisten tcp -noreset") With {.RedirectStandardOutput = True, .RedirectStandardError = True})
@@ -112,6 +112,7 @@ Public Module Harness
             psi.ArgumentList.Add(exePath)
             If arg IsNot Nothing Then psi.ArgumentList.Add(arg)
             psi.Environment("DISPLAY") = display
+            If lang IsNot Nothing Then psi.Environment("LANG") = lang
             Using p = Process.Start(psi)
                 Dim output = p.StandardOutput.ReadToEndAsync()
                 Dim errors = p.StandardError.ReadToEndAsync()
