@@ -25,43 +25,42 @@ namespace ServiceInstaller
 				// The argument is "Action~Folder", e.g. "I~C:\Apps" gives action "I" and folder
 				// "C:\Apps"; any text after a second '~' is ignored.
 				string[] strArr = strSerUpdate.Split('~');
-				string strArg1 = strArr[0];
-				string strArg2 = strArr.Length > 1 ? strArr[1] : "";
+				string strAction = strArr[0];
+				string strFolder = strArr.Length > 1 ? strArr[1] : "";
 				
-				strSerUpdate = strArg1;
+				strSerUpdate = strAction;
 				
 				if (strSerUpdate == "I")
 				{
 					try
 					{
-						Process process0;
-						ProcessStartInfo psi0 = new ProcessStartInfo();
-						psi0.FileName = "sc.exe";
+						Process process;
+						ProcessStartInfo psi = new ProcessStartInfo();
+						psi.FileName = "sc.exe";
 
 						// The "runas" verb, which asks for elevation, is only set on major version
 						// 6 and later; it needs UseShellExecute to be true.
 						if (Environment.OSVersion.Version.Major >= 6)
 						{
-							psi0.Verb = "runas";
+							psi.Verb = "runas";
 						}
 
 						// Quotes are stripped from the folder so it cannot close the binpath
 						// quoting early; an empty folder yields "\ReportUpload.exe". sc.exe takes
 						// each option as "name= value", with the space.
-						psi0.Arguments = "create \"ReportUpload\" binpath= \"" + strArg2.Replace("\"", "") + "\\ReportUpload.exe\" start= auto";
-						psi0.WindowStyle = ProcessWindowStyle.Normal;
-						psi0.UseShellExecute = true;
+						psi.Arguments = "create \"ReportUpload\" binpath= \"" + strFolder.Replace("\"", "") + "\\ReportUpload.exe\" start= auto";
+						psi.WindowStyle = ProcessWindowStyle.Normal;
+						psi.UseShellExecute = true;
 
 						// The tool is awaited: a failing exit code is shown instead of success.
-						process0 = Process.Start(psi0);
-						process0.WaitForExit();
-						if (process0.ExitCode != 0) throw new Exception("sc.exe create failed with exit code " + process0.ExitCode + ".");
+						process = Process.Start(psi);
+						process.WaitForExit();
+						if (process.ExitCode != 0) throw new Exception("sc.exe create failed with exit code " + process.ExitCode + ".");
 
 						Interaction.MsgBox("Service installed.", MsgBoxStyle.Information);
 					}
-					catch (Exception ex0)
+					catch (Exception ex)
 					{
-						Exception ex = ex0;
 						Interaction.MsgBox(ex.Message, MsgBoxStyle.Information);
 					}
 				}
@@ -69,28 +68,27 @@ namespace ServiceInstaller
 				{
 					try
 					{
-						Process process1;
-						ProcessStartInfo psi1 = new ProcessStartInfo();
-						psi1.FileName = "NET";
+						Process process;
+						ProcessStartInfo psi = new ProcessStartInfo();
+						psi.FileName = "NET";
 
 						if (Environment.OSVersion.Version.Major >= 6)
 						{
-							psi1.Verb = "runas";
+							psi.Verb = "runas";
 						}
 
-						psi1.Arguments = "START \"ReportUpload\"";
-						psi1.WindowStyle = ProcessWindowStyle.Normal;
-						psi1.UseShellExecute = true;
+						psi.Arguments = "START \"ReportUpload\"";
+						psi.WindowStyle = ProcessWindowStyle.Normal;
+						psi.UseShellExecute = true;
 
-						process1 = Process.Start(psi1);
-						process1.WaitForExit();
-						if (process1.ExitCode != 0) throw new Exception("NET START failed with exit code " + process1.ExitCode + ".");
+						process = Process.Start(psi);
+						process.WaitForExit();
+						if (process.ExitCode != 0) throw new Exception("NET START failed with exit code " + process.ExitCode + ".");
 
 						Interaction.MsgBox("Service started.", MsgBoxStyle.Information);
 					}
-					catch (Exception ex1)
+					catch (Exception ex)
 					{
-						Exception ex = ex1;
 						Interaction.MsgBox(ex.Message, MsgBoxStyle.Information);
 					}
 				}
@@ -98,46 +96,45 @@ namespace ServiceInstaller
 				{
 					try
 					{
-						Process process2;
-						ProcessStartInfo psi2 = new ProcessStartInfo();
-						psi2.FileName = "taskkill";
+						Process process;
+						ProcessStartInfo psi = new ProcessStartInfo();
+						psi.FileName = "taskkill";
 
 						if (Environment.OSVersion.Version.Major >= 6)
 						{
-							psi2.Verb = "runas";
+							psi.Verb = "runas";
 						}
 
-						psi2.Arguments = "/F /IM ReportUpload.exe";
-						psi2.WindowStyle = ProcessWindowStyle.Normal;
-						psi2.UseShellExecute = true;
+						psi.Arguments = "/F /IM ReportUpload.exe";
+						psi.WindowStyle = ProcessWindowStyle.Normal;
+						psi.UseShellExecute = true;
 
-						process2 = Process.Start(psi2);
+						process = Process.Start(psi);
 
 						Interaction.MsgBox("Service stopped.", MsgBoxStyle.Information);
 
 						// Deletion starts right after taskkill is launched, without waiting for it
 						// to finish.
-						psi2 = new ProcessStartInfo();
-						psi2.FileName = "sc.exe";
+						psi = new ProcessStartInfo();
+						psi.FileName = "sc.exe";
 
 						if (Environment.OSVersion.Version.Major >= 6)
 						{
-							psi2.Verb = "runas";
+							psi.Verb = "runas";
 						}
 
-						psi2.Arguments = "delete \"ReportUpload\"";
-						psi2.WindowStyle = ProcessWindowStyle.Normal;
-						psi2.UseShellExecute = true;
+						psi.Arguments = "delete \"ReportUpload\"";
+						psi.WindowStyle = ProcessWindowStyle.Normal;
+						psi.UseShellExecute = true;
 
-						process2 = Process.Start(psi2);
-						process2.WaitForExit();
-						if (process2.ExitCode != 0) throw new Exception("sc.exe delete failed with exit code " + process2.ExitCode + ".");
+						process = Process.Start(psi);
+						process.WaitForExit();
+						if (process.ExitCode != 0) throw new Exception("sc.exe delete failed with exit code " + process.ExitCode + ".");
 
 						Interaction.MsgBox("Service removed.", MsgBoxStyle.Information);
 					}
-					catch (Exception ex2)
+					catch (Exception ex)
 					{
-						Exception ex = ex2;
 						Interaction.MsgBox(ex.Message, MsgBoxStyle.Information);
 					}
 				}
