@@ -35,32 +35,31 @@ namespace ConsoleApp1
         {
             if (args.Length  != 0)
             {
-                CMDL = args[0].ToString();
-                int devcnt = 0;
+                CMDL = args[0];
                 // The argument is split on 'æ'. The first piece is the company code, and each
                 // later piece describes one device as "id~status~paid".
                 string[] CMDLList = CMDL.Split('æ');
-                CompanyCode = CMDLList[0].ToString();
+                CompanyCode = CMDLList[0];
                 // Only pieces containing '~' are counted, and the loop below reads indexes 1 to
                 // that count. This means device pieces must come straight after the company code.
-                // For example, "C1æ5~active~trueæ7~off~false" gives Cint = 2 and reads indexes 1
+                // For example, "C1æ5~active~trueæ7~off~false" gives DeviceCount = 2 and reads indexes 1
                 // and 2.
                 var results = CMDLList.Where(p => p.Contains("~"));
-                int Cint = results.Count();
+                int DeviceCount = results.Count();
                 int id = 0;
-                for (int i = 1; i <= Cint; i++)
+                for (int i = 1; i <= DeviceCount; i++)
                 {
-                    DeviceID = CMDLList[i].ToString();
+                    DeviceID = CMDLList[i];
                     // A piece needs at least three '~'-separated parts. With fewer, indexing
-                    // Devisesplit[1] or [2] throws.
-                    string[] Devisesplit = DeviceID.Split('~');
-                    DeviceID = Devisesplit[0].ToString();
+                    // DeviceSplit[1] or [2] throws.
+                    string[] DeviceSplit = DeviceID.Split('~');
+                    DeviceID = DeviceSplit[0];
                     id = Microsoft.JScript.Convert.ToInt32(DeviceID);
-                    DeviceStatus = Devisesplit[1].ToString();
+                    DeviceStatus = DeviceSplit[1];
                     // Convert.ToBoolean accepts only "true" or "false", ignoring case and
                     // surrounding whitespace. Any other text throws a FormatException and ends the
                     // run.
-                    DevicePaidStatus = Convert.ToBoolean(Devisesplit[2].ToString());
+                    DevicePaidStatus = Convert.ToBoolean(DeviceSplit[2]);
                     // An empty id stops the whole run, so devices after it are not processed.
                     if (DeviceID != "")
                     {
@@ -73,7 +72,6 @@ namespace ConsoleApp1
                         #region PATCH
                         List<ClsPaidStatus> ReportData1 = new List<ClsPaidStatus>();
                         ClsPaidStatus Report1 = new ClsPaidStatus();
-                        Report1 = new ClsPaidStatus();
                         Report1.paidstatus = DevicePaidStatus;
                         ReportData1.Add(Report1);
                        
@@ -89,10 +87,8 @@ namespace ConsoleApp1
                         // list always has at least the two brackets, so this branch always runs.
                         if(strJSON1.Length > 0)
                         {
-                            String ostr = "";
-                            ostr = strJSON1.Remove(strJSON1.Length  - 1 , 1);
-                            ostr = ostr.Remove(0, 1);
-                            strJSON1 = ostr;
+                            strJSON1 = strJSON1.Remove(strJSON1.Length  - 1 , 1);
+                            strJSON1 = strJSON1.Remove(0, 1);
                         }
 
                         #endregion
@@ -110,8 +106,7 @@ namespace ConsoleApp1
                         clsReportData Report = new clsReportData();
 
                         using var client = new HttpClient();
-                        var ostr1 = "";
-                        content = new StringContent(ostr1, Encoding.UTF8, "application/json");
+                        content = new StringContent("", Encoding.UTF8, "application/json");
                         var method = new HttpMethod("POST");
                         var responseString = "";
 
