@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.IO;
 using System.Net.Http;
 using System.Text;
-using System.Text.Json;
 using System.Threading.Tasks;
 
 namespace App.WindowsService;
@@ -17,8 +16,6 @@ public class ReportService
 {
     private readonly HttpClient _httpClient;
     private readonly IConfiguration _settings;
-    private const string JokeApiUrl = "https://jokes.example/jokes/programming/random";
-    private readonly JsonSerializerOptions _options = new() { PropertyNameCaseInsensitive = true };
     private bool blnUploadedSomething = false;
     public string SqlServerName = "";
     public string Network = "";
@@ -50,9 +47,7 @@ public class ReportService
     {
         try
         {
-            var cltos = await RunService();
-            var rrr = cltos + Environment.NewLine;
-            return rrr;
+            return await RunService() + Environment.NewLine;
         }
         catch (Exception ex)
         {
