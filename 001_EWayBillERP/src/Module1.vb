@@ -13,7 +13,7 @@ Module Module1
     Public TrType As String = ""
     Public TrTypeSave As String = ""
     Public TrTypeSaveSplit As String = ""
-    Public ComnyCode As String = ""
+    Public CompanyCode As String = ""
     Public Network As String = ""
     Dim strSerUpdate As String
     Public CDKey As String = ""
@@ -59,7 +59,7 @@ Module Module1
     ''' </summary>
     Sub main(args() As String)
 
-        Dim Simpl() As String
+        Dim Fields() As String
         ' Without an argument there is nothing to look up, so the user is told and the run
         ' stops before any database or network access.
         If args.Length = 0 Then
@@ -68,22 +68,22 @@ Module Module1
         End If
         Try
             strSerUpdate = args.ElementAt(0)
-            Simpl = strSerUpdate.Split("æ")
-            TrType = Simpl(0).ToString
-            SqlServerName = Simpl(1).ToString
-            ComnyCode = Simpl(2).ToString
+            Fields = strSerUpdate.Split("æ")
+            TrType = Fields(0)
+            SqlServerName = Fields(1)
+            CompanyCode = Fields(2)
             ' The string is converted implicitly to Long. A non-numeric id throws here, and
             ' the outer Catch shows the error and ends the run.
-            InvId = Simpl(3).ToString
+            InvId = Fields(3)
             ' Fields 4 and 5 are optional. A missing index throws IndexOutOfRange, which is
             ' turned into an empty string.
             Try
-                TrTypeSave = Simpl(4).ToString
+                TrTypeSave = Fields(4)
             Catch ex As Exception
                 TrTypeSave = ""
             End Try
             Try
-                SoftwareType = Simpl(5).ToString
+                SoftwareType = Fields(5)
             Catch ex As Exception
                 SoftwareType = ""
             End Try
@@ -93,12 +93,12 @@ Module Module1
             ' ends the run.
             If TrTypeSave = "" Then
             Else
-                Dim Split1() As String
-                Split1 = TrTypeSave.Split("~")
-                Url = Split1(0).ToString
-                gtclient_Id = Split1(1).ToString
-                gtclient_Secret = Split1(2).ToString
-                gtGSTIN = Split1(3).ToString
+                Dim CredentialFields() As String
+                CredentialFields = TrTypeSave.Split("~")
+                Url = CredentialFields(0)
+                gtclient_Id = CredentialFields(1)
+                gtclient_Secret = CredentialFields(2)
+                gtGSTIN = CredentialFields(3)
             End If
 
             ' Only the exact text "ERP" selects this branch. Any other value, including an
@@ -109,9 +109,8 @@ Module Module1
                 ' Any other action does nothing.
                 If TrType = "Generate" Then
 
-                    Dim rootpath As String = ""
 
-                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & CompanyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 
 
                     Dim billList As New List(Of BillList)
@@ -313,7 +312,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             itemobj.cgstRate = Convert.ToDecimal(itemDataTable.Rows(i)("CGSTTaxPer").ToString)
                             itemobj.cessRate = Convert.ToDecimal(itemDataTable.Rows(i)("IcessPercent").ToString)
                             ' Non-ad-valorem cess is always sent as 0.
-                            itemobj.cessNnAdvol = Convert.ToDecimal(0)
+                            itemobj.cessNnAdvol = 0
                             itemlst.Add(itemobj)
                         Next
                     End If
@@ -347,8 +346,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             ' date always comes out as dd/MM/yyyy whatever the machine's date
                             ' separator is. Parsing uses the current culture.
                             obBill.DocDate = DateTime.Parse(CStr(dtTot.Rows(i).Item("InvDate"))).ToString("dd'/'MM'/'yyyy")
-                            ' 1 is the value of enumTRTRegular.
-                            obBill.TransType = 1
+                            obBill.TransType = EnumTransType.enumTRTRegular
 
 
                             obBill.FromGSTIN = mCompanyGSTIN
@@ -458,8 +456,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                     Dim str = js.Serialize(rootObject)
 
                     If MsgBox("Do you want to save JSON file?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                        Dim strFilePath As String = ""
-                        strFilePath = "EWayBill"
+                        Dim strFileName As String = "EWayBill"
                         ' CreateDirectory also creates any missing parent folders.
                         Dim exists As Boolean = Directory.Exists("C:\RALNEZOData\EwayBillJSON")
                         If Not exists Then
@@ -467,16 +464,15 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                         End If
                         ' The file name is fixed, and WriteAllText replaces an existing file,
                         ' so each run overwrites the previous JSON.
-                        File.WriteAllText("C:\RALNEZOData\EwayBillJSON\" & strFilePath & ".json", str.ToString)
-                        MsgBox("JSON Saved Successfuly to   " & "C:\RALNEZOData\EwayBillJSON\" & strFilePath & ".json" & " ..", MsgBoxStyle.Information)
+                        File.WriteAllText("C:\RALNEZOData\EwayBillJSON\" & strFileName & ".json", str)
+                        MsgBox("JSON Saved Successfuly to   " & "C:\RALNEZOData\EwayBillJSON\" & strFileName & ".json" & " ..", MsgBoxStyle.Information)
                     End If
 
                 ElseIf TrType = "Save" Then
 
                     ' An empty Url, when no credential field was passed, makes
                     ' WebRequest.Create throw, and the outer Catch shows the error.
-                    Dim sendurl As String = Url
-                    Dim httpWebRequest = DirectCast(WebRequest.Create(sendurl), HttpWebRequest)
+                    Dim httpWebRequest = DirectCast(WebRequest.Create(Url), HttpWebRequest)
                     httpWebRequest.Method = "POST"
                     ' Each header value is wrapped in single quotes exactly as built here, so
                     ' the endpoint receives the quotes as part of the value.
@@ -521,9 +517,8 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                 ' Only the tblSales query and the bill loop differ.
                 If TrType = "Generate" Then
 
-                    Dim rootpath As String = ""
 
-                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+                    con = "Data Source=" & SqlServerName & ";Initial Catalog=" & CompanyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 
 
                     Dim billList As New List(Of BillList)
@@ -705,7 +700,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             itemobj.igstRate = Convert.ToDecimal(itemDataTable.Rows(i)("IGSTTaxPer").ToString)
                             itemobj.cgstRate = Convert.ToDecimal(itemDataTable.Rows(i)("CGSTTaxPer").ToString)
                             itemobj.cessRate = Convert.ToDecimal(itemDataTable.Rows(i)("IcessPercent").ToString)
-                            itemobj.cessNnAdvol = Convert.ToDecimal(0)
+                            itemobj.cessNnAdvol = 0
                             itemlst.Add(itemobj)
                         Next
                     End If
@@ -743,7 +738,7 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                             obBill.DocType = docType
                             obBill.DocNo = dtTot.Rows(i).Item("InvNo").ToString
                             obBill.DocDate = DateTime.Parse(CStr(dtTot.Rows(i).Item("InvDate"))).ToString("dd'/'MM'/'yyyy")
-                            obBill.TransType = 1
+                            obBill.TransType = EnumTransType.enumTRTRegular
 
 
                             obBill.FromGSTIN = mCompanyGSTIN
@@ -850,20 +845,18 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                     Dim str = js.Serialize(rootObject)
 
                     If MsgBox("Do you want to save JSON file?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                        Dim strFilePath As String = ""
-                        strFilePath = "EWayBill"
+                        Dim strFileName As String = "EWayBill"
                         Dim exists As Boolean = Directory.Exists("C:\RALNEZOData\EwayBillJSON")
                         If Not exists Then
                             Directory.CreateDirectory("C:\RALNEZOData\EwayBillJSON")
                         End If
-                        File.WriteAllText("C:\RALNEZOData\EwayBillJSON\" & strFilePath & ".json", str.ToString)
-                        MsgBox("JSON Saved Successfuly to   " & "C:\RALNEZOData\EwayBillJSON\" & strFilePath & ".json" & " ..", MsgBoxStyle.Information)
+                        File.WriteAllText("C:\RALNEZOData\EwayBillJSON\" & strFileName & ".json", str)
+                        MsgBox("JSON Saved Successfuly to   " & "C:\RALNEZOData\EwayBillJSON\" & strFileName & ".json" & " ..", MsgBoxStyle.Information)
                     End If
 
                 ElseIf TrType = "Save" Then
 
-                    Dim sendurl As String = Url
-                    Dim httpWebRequest = DirectCast(WebRequest.Create(sendurl), HttpWebRequest)
+                    Dim httpWebRequest = DirectCast(WebRequest.Create(Url), HttpWebRequest)
                     httpWebRequest.Method = "POST"
                     httpWebRequest.Headers.Add("client_Id", "'" & gtclient_Id & "'")
                     httpWebRequest.Headers.Add("client_Secret", "'" & gtclient_Secret & "'")
