@@ -16,7 +16,6 @@ Partial Public Module ModuleAPI
                 Dim apiResponseMessageStockSave As String
 
                 apiResponseMessageStockSave = ""
-                Dim stockItemList As New List(Of String)
                 Dim strParameters1 As String
                 ' Style 112 renders cfmDt as eight digits in yyyyMMdd form. orgSarNo and regTyCd
                 ' are fixed in the query, not read from the table. tpin and bhfId come from the
@@ -155,8 +154,7 @@ Partial Public Module ModuleAPI
                         If apiResponseMessageStockSave.Contains("'custTpin': Must be a valid TPIN") Then
                             ' Only a quoted custTpin value is matched. It is replaced with a bare
                             ' number, so that field changes from a JSON string to a JSON number.
-                            Dim updatedCustTpin = Regex.Replace(requestBody1, """custTpin"":\s*""[^""]*""", """custTpin"": 1000000000")
-                            requestBody1 = updatedCustTpin
+                            requestBody1 = Regex.Replace(requestBody1, """custTpin"":\s*""[^""]*""", """custTpin"": 1000000000")
                             Using httpClientInner As New HttpClient()
                                 Dim apiUrlInner = BaseUrl & "/stock/saveStockItems"
                                 Dim contentInner = New StringContent(requestBody1, Encoding.UTF8, "application/json")
@@ -189,7 +187,6 @@ Partial Public Module ModuleAPI
 
                 apiResponseMessageStockMsSave = ""
 
-                Dim stockItemList As New List(Of String)
 
                 Dim strParameters As String
                 ' rsdQty is the invoice line's qty as stored. No existing stock is added to it. If
@@ -202,7 +199,6 @@ Partial Public Module ModuleAPI
                     connection.Open()
                     Dim reader As SqlDataReader = command.ExecuteReader()
                     Dim stockItemList1 As New List(Of String)
-                    Dim count As Integer = 0
                     Dim itemCd As String
                     Dim rsdQty As Integer
                     Dim stockItem As String
@@ -216,7 +212,6 @@ Partial Public Module ModuleAPI
             }"
 
                         stockItemList1.Add(stockItem)
-                        count += 1
                     Loop
                     ' This body carries no invoice number. Only items and quantities identify what
                     ' is updated.

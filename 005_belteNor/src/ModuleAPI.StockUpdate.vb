@@ -15,7 +15,6 @@ Partial Public Module ModuleAPI
 
                 Dim data As String = ""
                 'BUILD SALES FIRST!
-                Dim allItemListUpdate As New List(Of String)()
 
                 Dim selStockQuery As String = "SELECT '' tpin, '' bhfId, spplrInvcNo sarNo, 0 orgSarNo, 'M' regTyCd, spplrTpin custTpin, spplrNm custNm, spplrBhfId custBhfId, pmtTyCd sarTyCd, CONVERT(VARCHAR(8), cfmDt, 112) AS   ocrnDt, totItemCnt, totTaxblAmt, totTaxAmt, totAmt, remark, 'ADMIN' regrId, 'ADMIN' regrNm, 'ADMIN' modrNm, 'ADMIN' modrId, itemSeq, itemCd, itemClsCd, itemNm, pkgUnitCd, pkg, qtyUnitCd, qty, prc, splyAmt, taxblAmt, vatCatCd, vatAmt AS taxAmt, dcAmt totDcAmt, totAmt FROM TblTransPurchaseSaleInfo WHERE spplrInvcNo = @spplrInvcNo"
                 Using conn As New SqlConnection(con)
@@ -211,7 +210,6 @@ Partial Public Module ModuleAPI
                 Dim data As String = ""
                 'BUILD SALES FIRST!
 
-                Dim allItemListUpdate1 As New List(Of String)()
 
                 ' One stockItemList entry is built per invoice row, with rsdQty taken from that
                 ' row's qty. An item that appears on two rows is sent twice.
@@ -223,7 +221,6 @@ Partial Public Module ModuleAPI
                     Dim reader As SqlDataReader = cmd.ExecuteReader()
 
                     Dim allItemListUpdateStock As New List(Of String)()
-                    Dim Loopx As Integer = 0
                     Dim itemCd As String
                     Dim qty As Integer
                     While reader.Read()
@@ -236,7 +233,6 @@ Partial Public Module ModuleAPI
                             "            }"
 
                         allItemListUpdateStock.Add(jsonItem)
-                        Loopx += 1
                     End While
                     ' The body for the master-stock endpoint, with one object per row in
                     ' stockItemList.
@@ -291,7 +287,6 @@ Partial Public Module ModuleAPI
                 'BUILD SALES FIRST!
 
 
-                Dim allItemListUpdate As New List(Of String)()
 
 
                 'SALES
@@ -452,7 +447,6 @@ Partial Public Module ModuleAPI
                 Dim data As String = ""
                 'BUILD SALES FIRST!
 
-                Dim allItemListUpdate1 As New List(Of String)()
 
                 Dim selStockNEW As String = "SELECT '' AS tpin, '' AS bhfId, 'Admin' AS regrId, 'Admin' AS regrNm, 'Admin' AS modrNm, 'Admin' AS modrId, itemCd, qty AS rsdQty FROM TblTransPurchaseSaleInfo WHERE spplrInvcNo = @spplrInvcNo"
                 Using conn As New SqlConnection(con)
@@ -462,7 +456,6 @@ Partial Public Module ModuleAPI
                     Dim reader As SqlDataReader = cmd.ExecuteReader()
 
                     Dim allItemListUpdateStock As New List(Of String)()
-                    Dim Loopx As Integer = 0
                     Dim itemCd As String
                     Dim qty As Integer
                     While reader.Read()
@@ -474,7 +467,6 @@ Partial Public Module ModuleAPI
                             "            }"
 
                         allItemListUpdateStock.Add(jsonItem)
-                        Loopx += 1
                     End While
                     Dim json As String = "{" & vbCrLf &
                         "            ""tpin"": """ & tpin & """," & vbCrLf &

@@ -18,7 +18,7 @@ Partial Public Module ModuleAPI
     Public TrTypeSave As String = ""
     Public TrTypeSaveSplit As String = ""
     Public Type As String
-    Public ComnyCode As String = ""
+    Public CompanyCode As String = ""
     Public Network As String = ""
     Public CDKey As String = ""
     Public PRODUCT As String = ""
@@ -47,23 +47,23 @@ Partial Public Module ModuleAPI
             Exit Sub
         End If
         strSerUpdate = args(0)
-        Dim Simpl() As String = strSerUpdate.Split("æ")
-        StrAction = Simpl(0)
-        SqlServerName = Simpl(1)
-        ComnyCode = Simpl(2)
-        If Simpl.Length > 4 AndAlso Simpl(4) <> "" Then
-            Dim Split1() As String = Simpl(4).Split("~")
-            BaseUrl = Split1(0)
-            tpin = Split1(1)
-            bhfId = Split1(2)
+        Dim Fields() As String = strSerUpdate.Split("æ")
+        StrAction = Fields(0)
+        SqlServerName = Fields(1)
+        CompanyCode = Fields(2)
+        If Fields.Length > 4 AndAlso Fields(4) <> "" Then
+            Dim VsdcFields() As String = Fields(4).Split("~")
+            BaseUrl = VsdcFields(0)
+            tpin = VsdcFields(1)
+            bhfId = VsdcFields(2)
         End If
-        con = "Data Source=" & SqlServerName & ";Initial Catalog=" & ComnyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
+        con = "Data Source=" & SqlServerName & ";Initial Catalog=" & CompanyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
         If StrAction = "SAVESTOCKITEMS" Then
-            FnUpdateStock(Simpl(3))
+            FnUpdateStock(Fields(3))
         ElseIf StrAction = "SAVESTOCKMASTER" Then
-            FnUpdateStockInfo(Simpl(3))
+            FnUpdateStockInfo(Fields(3))
         ElseIf StrAction = "UPDATEITEMSTOCKPURCHASE" Then
-            FnUpdateStockItemInfo(Simpl(3))
+            FnUpdateStockItemInfo(Fields(3))
         End If
     End Sub
 
