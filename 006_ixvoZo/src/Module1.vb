@@ -149,54 +149,42 @@ Module Module1
             Dim EInvoiceRoot As List(Of EInvoiceRoot) = New List(Of EInvoiceRoot)()
 
 
-            Dim EInvoiceRoot1 As ixvoZo.EInvoiceRoot = New ixvoZo.EInvoiceRoot()
-
-            Dim TranDtls As TranDtls = New TranDtls
-
-            Dim DocDtls As DocDtls = New DocDtls
-
-            Dim SellerDtls As SellerDtls = New SellerDtls
-
-            Dim BuyerDtls As BuyerDtls = New BuyerDtls
-
-            Dim ValDtls As ValDtls = New ValDtls
-
             Dim ItemList As ItemList = New ItemList
 
             ' Every "~" becomes a space before splitting, so values with spaces, such as the
             ' connection string, are passed with "~" in their place. No value can contain "!",
             ' because it would be split.
-            Dim STRSTRING As String = Command.ToString()
-            Dim STRSTRING1 As String() = Split(STRSTRING.Replace("~", " "), "!")
+            Dim CommandLine As String = Command()
+            Dim Fields As String() = Split(CommandLine.Replace("~", " "), "!")
 
             ' Dispatch order matters. "STD" in the second-to-last field wins over everything, then
             ' "PRO" in the last field, then the sale and credit-note paths. With a single field
             ' the index -1 is out of range and the outer handler reports it.
-            If STRSTRING1(UBound(STRSTRING1) - 1) = "STD" Then
-                stdjson(STRSTRING1)
-            ElseIf STRSTRING1(UBound(STRSTRING1)) = "PRO" Then
-                projson(STRSTRING1)
+            If Fields(UBound(Fields) - 1) = "STD" Then
+                stdjson(Fields)
+            ElseIf Fields(UBound(Fields)) = "PRO" Then
+                projson(Fields)
 
             Else
 
 
                 ' A last field of "S" selects a sale. Any other last field builds a credit note
                 ' from the same sales tables.
-                If STRSTRING1(UBound(STRSTRING1)) = "S" Then
+                If Fields(UBound(Fields)) = "S" Then
 
                     ' Within a sale, "S" in the third-from-last field writes the invoice JSON;
                     ' anything else stores a returned IRN. For example, "conn!105!S!x!S" writes
                     ' the JSON for INVID 105.
-                    If STRSTRING1(UBound(STRSTRING1) - 2) = "S" Then
+                    If Fields(UBound(Fields) - 2) = "S" Then
 
                         EInvoiceRoot.Add(New ixvoZo.EInvoiceRoot())
                         ' This connection keeps an open reader until the outer loop ends, so every
                         ' nested lookup below opens its own connection. Without MARS, a second
                         ' reader on this connection would throw.
-                        Dim sqlconnection = New SqlConnection(STRSTRING1(0))
+                        Dim sqlconnection = New SqlConnection(Fields(0))
                         sqlconnection.Open()
                         Dim sqlcommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @INVID", sqlconnection)
-                        sqlcommand.Parameters.AddWithValue("@INVID", STRSTRING1(1))
+                        sqlcommand.Parameters.AddWithValue("@INVID", Fields(1))
                         Dim sqlReader As SqlDataReader = sqlcommand.ExecuteReader
 
                         ' Normally there is one header row. If INVID matches nothing, the body
@@ -220,7 +208,7 @@ Module Module1
                             EInvoiceRoot.Item(0).BuyerDtls.Gstin = sqlReader("PARTYGSTIN")
                             EInvoiceRoot.Item(0).BuyerDtls.LglNm = sqlReader("Party")
 
-                            Dim sqlconnection2 = New SqlConnection(STRSTRING1(0))
+                            Dim sqlconnection2 = New SqlConnection(Fields(0))
                             sqlconnection2.Open()
                             ' The query has no filter, so the company master is read in full. If
                             ' it has several rows, the last row read supplies the seller.
@@ -253,7 +241,7 @@ Module Module1
                             ' Place of supply comes from the sale header, while the buyer state
                             ' code below comes from the ledger row, so the two can differ.
                             EInvoiceRoot.Item(0).BuyerDtls.Pos = sqlReader("stateid")
-                            Dim sqlconnection3 = New SqlConnection(STRSTRING1(0))
+                            Dim sqlconnection3 = New SqlConnection(Fields(0))
                             sqlconnection3.Open()
                             ' The CASE makes emailaddress1 non-null: an empty or null address is
                             ' replaced by a fixed placeholder. If the LedgerId has no ledger row,
@@ -274,7 +262,6 @@ Module Module1
                                 Catch ex As Exception
                                     EInvoiceRoot.Item(0).BuyerDtls.Pin = 0
                                 End Try
-                                Dim sqlconnection5 = New SqlConnection(STRSTRING1(0))
                                 ' A null or absent stateid falls back to a fixed state code.
                                 Try
                                     EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
@@ -309,7 +296,7 @@ Module Module1
                             EInvoiceRoot.Item(0).ValDtls.TotInvVal = Format(Val(sqlReader("Billamt") + Val(sqlReader("otherexpense").ToString())), "0.00")
 
 
-                            Dim sqlconnection4 = New SqlConnection(STRSTRING1(0))
+                            Dim sqlconnection4 = New SqlConnection(Fields(0))
                             sqlconnection4.Open()
                             ' Lines are read in slno order, which is also their order in ItemList.
                             Dim sqlcommand4 As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", sqlconnection4)
@@ -331,7 +318,7 @@ Module Module1
                                     Else
                                         ItemList.IsServc = "Y"
                                     End If
-                                    Dim sqlconnection6 = New SqlConnection(STRSTRING1(0))
+                                    Dim sqlconnection6 = New SqlConnection(Fields(0))
                                     sqlconnection6.Open()
                                     ' If the HSN id has no row, HsnCd stays Nothing for this line.
                                     ' If it has several rows, the last one wins.
@@ -406,7 +393,7 @@ Module Module1
 
                             Dim ClsFileOperation1 As ClsFileOperation = New ClsFileOperation
                             Try
-                                If Directory.Exists("C:  \RALNEZOData\EInvoice") = False Then
+                                If Directory.Exists("C:\RALNEZOData\EInvoice") = False Then
                                     Directory.CreateDirectory("C:\RALNEZOData\EInvoice")
                                 End If
                             Catch ex As Exception
@@ -433,7 +420,7 @@ Module Module1
                         ' Store mode. Field 1 is the JSON returned for the invoice and field 2 is
                         ' the INVID to update. The JSON must not contain "!" or "~", since the
                         ' split above would alter it.
-                        Dim sqlconnection = New SqlConnection(STRSTRING1(0))
+                        Dim sqlconnection = New SqlConnection(Fields(0))
                         sqlconnection.Open()
                         Dim IRNClass As List(Of IRNClass) = New List(Of IRNClass)()
 
@@ -441,7 +428,7 @@ Module Module1
                         IRNClass.Add(New IRNClass)
                         ' Properties are matched to the JSON by name. SignedQRCODE is read but not
                         ' stored.
-                        IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(STRSTRING1(1))
+                        IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(Fields(1))
                         Dim cmd As SqlCommand = New SqlCommand("Update tblsales set IRN = @IRN , ACKNO = @ACKNO , ACKDATE = @ACKDATE  where  invid = @invid", sqlconnection)
                         ' Missing values become "", because AddWithValue with Nothing leaves the
                         ' parameter unsupplied and the UPDATE would fail.
@@ -449,7 +436,7 @@ Module Module1
                         cmd.Parameters.AddWithValue("@ACKNO", If(IRNClass.Item(0).ACKNO, ""))
                         cmd.Parameters.AddWithValue("@ACKDATE", If(IRNClass.Item(0).ACKDATE, ""))
                         ' An INVID that matches no row updates nothing, and no error is raised.
-                        cmd.Parameters.AddWithValue("@invid", STRSTRING1(2))
+                        cmd.Parameters.AddWithValue("@invid", Fields(2))
                         cmd.Connection = sqlconnection
 
                         cmd.ExecuteReader()
@@ -464,10 +451,10 @@ Module Module1
                     ' Credit-note path. It uses the same sources and rules as the invoice path
                     ' above, but the document is typed CRN.
                     EInvoiceRoot.Add(New ixvoZo.EInvoiceRoot())
-                    Dim sqlconnection = New SqlConnection(STRSTRING1(0))
+                    Dim sqlconnection = New SqlConnection(Fields(0))
                     sqlconnection.Open()
                     Dim sqlcommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @INVID", sqlconnection)
-                    sqlcommand.Parameters.AddWithValue("@INVID", STRSTRING1(1))
+                    sqlcommand.Parameters.AddWithValue("@INVID", Fields(1))
                     Dim sqlReader As SqlDataReader = sqlcommand.ExecuteReader
 
                     While sqlReader.Read
@@ -483,7 +470,7 @@ Module Module1
                         EInvoiceRoot.Item(0).BuyerDtls.Gstin = sqlReader("PARTYGSTIN")
                         EInvoiceRoot.Item(0).BuyerDtls.LglNm = sqlReader("Party")
 
-                        Dim sqlconnection2 = New SqlConnection(STRSTRING1(0))
+                        Dim sqlconnection2 = New SqlConnection(Fields(0))
                         sqlconnection2.Open()
                         Dim sqlcommand2 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", sqlconnection2)
                         Dim sqlReader2 As SqlDataReader = sqlcommand2.ExecuteReader
@@ -503,7 +490,7 @@ Module Module1
                         End While
                         sqlconnection2.Close()
                         EInvoiceRoot.Item(0).BuyerDtls.Pos = sqlReader("stateid")
-                        Dim sqlconnection3 = New SqlConnection(STRSTRING1(0))
+                        Dim sqlconnection3 = New SqlConnection(Fields(0))
                         sqlconnection3.Open()
                         Dim sqlcommand3 As SqlCommand = New SqlCommand("Select * ,case when emailaddress ='' then 'test@gmail.com'  when emailaddress is null then 'test@gmail.com' else emailaddress end AS emailaddress1  from tblLedger  where  Lid = @Lid", sqlconnection3)
                         sqlcommand3.Parameters.AddWithValue("@Lid", sqlReader("LedgerId"))
@@ -519,7 +506,6 @@ Module Module1
                             Catch ex As Exception
                                 EInvoiceRoot.Item(0).BuyerDtls.Pin = 0
                             End Try
-                            Dim sqlconnection5 = New SqlConnection(STRSTRING1(0))
                             Try
                                 EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
                             Catch ex As Exception
@@ -549,7 +535,7 @@ Module Module1
                         EInvoiceRoot.Item(0).ValDtls.TotInvVal = Format(Val(sqlReader("Billamt") + Val(sqlReader("otherexpense").ToString())), "0.00")
 
 
-                        Dim sqlconnection4 = New SqlConnection(STRSTRING1(0))
+                        Dim sqlconnection4 = New SqlConnection(Fields(0))
                         sqlconnection4.Open()
                         Dim sqlcommand4 As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", sqlconnection4)
                         sqlcommand4.Parameters.AddWithValue("@invid", sqlReader("Invid"))
@@ -565,7 +551,7 @@ Module Module1
                                 Else
                                     ItemList.IsServc = "Y"
                                 End If
-                                Dim sqlconnection6 = New SqlConnection(STRSTRING1(0))
+                                Dim sqlconnection6 = New SqlConnection(Fields(0))
                                 sqlconnection6.Open()
                                 Dim sqlcommand6 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where hsnid = @hsnid", sqlconnection6)
                                 sqlcommand6.Parameters.AddWithValue("@hsnid", sqlReader4("hsnid"))
@@ -652,30 +638,18 @@ Module Module1
     ''' JSON, e.g. "conn!105!S!PRO"; anything else stores an IRN as in Main. Unlike Main, Pincode
     ''' and stateid have no fallback here, so a null value aborts the run through Main's handler.
     ''' </summary>
-    Public Function projson(ByVal STRSTRING() As String)
-        If STRSTRING(UBound(STRSTRING) - 1) = "S" Then
+    Public Function projson(ByVal Fields() As String)
+        If Fields(UBound(Fields) - 1) = "S" Then
             Dim EInvoiceRoot As List(Of EInvoiceRoot) = New List(Of EInvoiceRoot)()
 
-
-            Dim EInvoiceRoot1 As ixvoZo.EInvoiceRoot = New ixvoZo.EInvoiceRoot()
-
-            Dim TranDtls As TranDtls = New TranDtls
-
-            Dim DocDtls As DocDtls = New DocDtls
-
-            Dim SellerDtls As SellerDtls = New SellerDtls
-
-            Dim BuyerDtls As BuyerDtls = New BuyerDtls
-
-            Dim ValDtls As ValDtls = New ValDtls
 
             Dim ItemList As ItemList = New ItemList
 
             EInvoiceRoot.Add(New ixvoZo.EInvoiceRoot())
-            Dim sqlconnection = New SqlConnection(STRSTRING(0))
+            Dim sqlconnection = New SqlConnection(Fields(0))
             sqlconnection.Open()
             Dim sqlcommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @INVID", sqlconnection)
-            sqlcommand.Parameters.AddWithValue("@INVID", STRSTRING(1))
+            sqlcommand.Parameters.AddWithValue("@INVID", Fields(1))
             Dim sqlReader As SqlDataReader = sqlcommand.ExecuteReader
 
             While sqlReader.Read
@@ -690,7 +664,7 @@ Module Module1
                 EInvoiceRoot.Item(0).BuyerDtls.Gstin = sqlReader("PARTYGSTIN")
                 EInvoiceRoot.Item(0).BuyerDtls.LglNm = sqlReader("Party")
 
-                Dim sqlconnection2 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection2 = New SqlConnection(Fields(0))
                 sqlconnection2.Open()
                 Dim sqlcommand2 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", sqlconnection2)
                 Dim sqlReader2 As SqlDataReader = sqlcommand2.ExecuteReader
@@ -710,7 +684,7 @@ Module Module1
                 End While
                 sqlconnection2.Close()
                 EInvoiceRoot.Item(0).BuyerDtls.Pos = sqlReader("stateid")
-                Dim sqlconnection3 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection3 = New SqlConnection(Fields(0))
                 sqlconnection3.Open()
                 Dim sqlcommand3 As SqlCommand = New SqlCommand("Select * ,case when emailaddress ='' then 'test@gmail.com'  when emailaddress is null then 'test@gmail.com' else emailaddress end AS emailaddress1  from tblLedger  where  Lid = @Lid", sqlconnection3)
                 sqlcommand3.Parameters.AddWithValue("@Lid", sqlReader("LedgerId"))
@@ -720,7 +694,6 @@ Module Module1
                     EInvoiceRoot.Item(0).BuyerDtls.Loc = sqlReader3("Area")
                     ' No fallback here: a null or non-numeric Pincode throws and ends the run.
                     EInvoiceRoot.Item(0).BuyerDtls.Pin = sqlReader3("Pincode")
-                    Dim sqlconnection5 = New SqlConnection(STRSTRING(0))
                     EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
                     EInvoiceRoot.Item(0).BuyerDtls.Ph = sqlReader3("MobileNo")
                     EInvoiceRoot.Item(0).BuyerDtls.Em = sqlReader3("emailaddress1")
@@ -740,7 +713,7 @@ Module Module1
                 EInvoiceRoot.Item(0).ValDtls.TotInvVal = Format(Val(sqlReader("Billamt") + Val(sqlReader("otherexpense").ToString())), "0.00")
 
 
-                Dim sqlconnection4 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection4 = New SqlConnection(Fields(0))
                 sqlconnection4.Open()
                 Dim sqlcommand4 As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  and   invid = @invid order by slno ", sqlconnection4)
                 sqlcommand4.Parameters.AddWithValue("@invid", sqlReader("Invid"))
@@ -756,7 +729,7 @@ Module Module1
                         Else
                             ItemList.IsServc = "Y"
                         End If
-                        Dim sqlconnection6 = New SqlConnection(STRSTRING(0))
+                        Dim sqlconnection6 = New SqlConnection(Fields(0))
                         sqlconnection6.Open()
                         Dim sqlcommand6 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", sqlconnection6)
                         sqlcommand6.Parameters.AddWithValue("@hsnid", sqlReader4("hsnid"))
@@ -833,18 +806,18 @@ Module Module1
         Else
 
 
-            Dim sqlconnection = New SqlConnection(STRSTRING(0))
+            Dim sqlconnection = New SqlConnection(Fields(0))
             sqlconnection.Open()
             Dim IRNClass As List(Of IRNClass) = New List(Of IRNClass)()
 
 
             IRNClass.Add(New IRNClass)
-            IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(STRSTRING(1))
+            IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(Fields(1))
             Dim cmd As SqlCommand = New SqlCommand("Update tblsales set IRN = @IRN , ACKNO = @ACKNO , ACKDATE = @ACKDATE  where  invid = @invid", sqlconnection)
             cmd.Parameters.AddWithValue("@IRN", If(IRNClass.Item(0).IRNNo, ""))
             cmd.Parameters.AddWithValue("@ACKNO", If(IRNClass.Item(0).ACKNO, ""))
             cmd.Parameters.AddWithValue("@ACKDATE", If(IRNClass.Item(0).ACKDATE, ""))
-            cmd.Parameters.AddWithValue("@invid", STRSTRING(2))
+            cmd.Parameters.AddWithValue("@invid", Fields(2))
             cmd.Connection = sqlconnection
 
             cmd.ExecuteReader()
@@ -860,35 +833,23 @@ Module Module1
     ''' stores an IRN. Any other last field builds a note from a stock journal, e.g.
     ''' "conn!12!x!STD!PR". That path reads field 4, so it needs at least five fields.
     ''' </summary>
-    Public Function stdjson(ByVal STRSTRING() As String)
+    Public Function stdjson(ByVal Fields() As String)
 
         Dim EInvoiceRoot As List(Of EInvoiceRoot) = New List(Of EInvoiceRoot)()
 
 
-        Dim EInvoiceRoot1 As ixvoZo.EInvoiceRoot = New ixvoZo.EInvoiceRoot()
-
-        Dim TranDtls As TranDtls = New TranDtls
-
-        Dim DocDtls As DocDtls = New DocDtls
-
-        Dim SellerDtls As SellerDtls = New SellerDtls
-
-        Dim BuyerDtls As BuyerDtls = New BuyerDtls
-
-        Dim ValDtls As ValDtls = New ValDtls
-
         Dim ItemList As ItemList = New ItemList
 
-        If STRSTRING(UBound(STRSTRING)) = "S" Then
+        If Fields(UBound(Fields)) = "S" Then
 
-            If STRSTRING(UBound(STRSTRING) - 2) = "S" Then
+            If Fields(UBound(Fields) - 2) = "S" Then
 
 
                 EInvoiceRoot.Add(New ixvoZo.EInvoiceRoot())
-                Dim sqlconnection = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection = New SqlConnection(Fields(0))
                 sqlconnection.Open()
                 Dim sqlcommand As SqlCommand = New SqlCommand("Select *  from TBLSALES  where  INVID = @INVID", sqlconnection)
-                sqlcommand.Parameters.AddWithValue("@INVID", STRSTRING(1))
+                sqlcommand.Parameters.AddWithValue("@INVID", Fields(1))
                 Dim sqlReader As SqlDataReader = sqlcommand.ExecuteReader
 
                 While sqlReader.Read
@@ -903,7 +864,7 @@ Module Module1
                     EInvoiceRoot.Item(0).BuyerDtls.Gstin = sqlReader("PARTYGSTIN")
                     EInvoiceRoot.Item(0).BuyerDtls.LglNm = sqlReader("Party")
 
-                    Dim sqlconnection2 = New SqlConnection(STRSTRING(0))
+                    Dim sqlconnection2 = New SqlConnection(Fields(0))
                     sqlconnection2.Open()
                     Dim sqlcommand2 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", sqlconnection2)
                     Dim sqlReader2 As SqlDataReader = sqlcommand2.ExecuteReader
@@ -923,7 +884,7 @@ Module Module1
                     End While
                     sqlconnection2.Close()
                     EInvoiceRoot.Item(0).BuyerDtls.Pos = sqlReader("stateid")
-                    Dim sqlconnection3 = New SqlConnection(STRSTRING(0))
+                    Dim sqlconnection3 = New SqlConnection(Fields(0))
                     sqlconnection3.Open()
                     ' Here the placeholder CASE reads the ledger's email column, where Main reads
                     ' emailaddress.
@@ -934,7 +895,6 @@ Module Module1
                         EInvoiceRoot.Item(0).BuyerDtls.Addr1 = Replace(Replace(sqlReader3("address"), Environment.NewLine, ","), vbCrLf, ",")
                         EInvoiceRoot.Item(0).BuyerDtls.Loc = sqlReader3("Area")
                         EInvoiceRoot.Item(0).BuyerDtls.Pin = sqlReader3("Pincode")
-                        Dim sqlconnection5 = New SqlConnection(STRSTRING(0))
                         EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
                         EInvoiceRoot.Item(0).BuyerDtls.Ph = sqlReader3("MobileNo")
                         EInvoiceRoot.Item(0).BuyerDtls.Em = sqlReader3("emailaddress1")
@@ -955,7 +915,7 @@ Module Module1
                     EInvoiceRoot.Item(0).ValDtls.TotInvVal = Format(Val(sqlReader("Billamt") + Val(sqlReader("otherexpense").ToString())), "0.00")
 
 
-                    Dim sqlconnection4 = New SqlConnection(STRSTRING(0))
+                    Dim sqlconnection4 = New SqlConnection(Fields(0))
                     sqlconnection4.Open()
                     Dim sqlcommand4 As SqlCommand = New SqlCommand("Select *  from tblsalesitem , tblitemmaster   where tblitemmaster.Itemid = tblsalesitem.Itemid  And   invid = @invid order by slno ", sqlconnection4)
                     sqlcommand4.Parameters.AddWithValue("@invid", sqlReader("Invid"))
@@ -971,7 +931,7 @@ Module Module1
                             Else
                                 ItemList.IsServc = "Y"
                             End If
-                            Dim sqlconnection6 = New SqlConnection(STRSTRING(0))
+                            Dim sqlconnection6 = New SqlConnection(Fields(0))
                             sqlconnection6.Open()
                             Dim sqlcommand6 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", sqlconnection6)
                             sqlcommand6.Parameters.AddWithValue("@hsnid", sqlReader4("hsnid"))
@@ -1002,8 +962,6 @@ Module Module1
 
                             End If
                             ItemList.Discount = Format(Val(sqlReader4("ItemDiscount")) + Val(sqlReader4("discount")), "0.00")
-                            Dim TotalDisc As Double
-                            TotalDisc = TotalDisc + Val(ItemList.Discount)
                             ItemList.PreTaxVal = 0
                             ItemList.AssAmt = Format(Val(sqlReader4("ItaxableAmount")), "0.00")
                             ItemList.GstRt = Val(sqlReader4("Taxper"))
@@ -1039,7 +997,7 @@ Module Module1
 
                     Dim ClsFileOperation1 As ClsFileOperation = New ClsFileOperation
                     Try
-                        If Directory.Exists("C: \RALNEZOData\EInvoice") = False Then
+                        If Directory.Exists("C:\RALNEZOData\EInvoice") = False Then
                             Directory.CreateDirectory("C:\RALNEZOData\EInvoice")
                         End If
                     Catch ex As Exception
@@ -1055,18 +1013,18 @@ Module Module1
             Else
 
 
-                Dim sqlconnection = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection = New SqlConnection(Fields(0))
                 sqlconnection.Open()
                 Dim IRNClass As List(Of IRNClass) = New List(Of IRNClass)()
 
 
                 IRNClass.Add(New IRNClass)
-                IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(STRSTRING(1))
+                IRNClass.Item(0) = JsonConvert.DeserializeObject(Of IRNClass)(Fields(1))
                 Dim cmd As SqlCommand = New SqlCommand("Update tblsales set IRN = @IRN , ACKNO = @ACKNO , ACKDATE = @ACKDATE  where  invid = @invid", sqlconnection)
                 cmd.Parameters.AddWithValue("@IRN", If(IRNClass.Item(0).IRNNo, ""))
                 cmd.Parameters.AddWithValue("@ACKNO", If(IRNClass.Item(0).ACKNO, ""))
                 cmd.Parameters.AddWithValue("@ACKDATE", If(IRNClass.Item(0).ACKDATE, ""))
-                cmd.Parameters.AddWithValue("@invid", STRSTRING(2))
+                cmd.Parameters.AddWithValue("@invid", Fields(2))
                 cmd.Connection = sqlconnection
 
                 cmd.ExecuteReader()
@@ -1078,11 +1036,11 @@ Module Module1
 
 
             EInvoiceRoot.Add(New ixvoZo.EInvoiceRoot())
-            Dim sqlconnection = New SqlConnection(STRSTRING(0))
+            Dim sqlconnection = New SqlConnection(Fields(0))
             sqlconnection.Open()
             ' Stock journal path. Field 1 is the voucher id, matched against vchID.
             Dim sqlcommand As SqlCommand = New SqlCommand("Select *  from TBLstockjournal  where  vchID = @vchID", sqlconnection)
-            sqlcommand.Parameters.AddWithValue("@vchID", STRSTRING(1))
+            sqlcommand.Parameters.AddWithValue("@vchID", Fields(1))
             Dim sqlReader As SqlDataReader = sqlcommand.ExecuteReader
 
             While sqlReader.Read
@@ -1092,7 +1050,7 @@ Module Module1
                 ' If field 4 contains "PR", the document is a debit note using outward quantity
                 ' and purchase rate; otherwise it is a credit note using inward quantity and sale
                 ' rate. Contains is case-sensitive, so "pr" does not match.
-                If STRSTRING(4).Contains("PR") Then
+                If Fields(4).Contains("PR") Then
                     EInvoiceRoot.Item(0).DocDtls.Typ = "DBN"
                 Else
                     EInvoiceRoot.Item(0).DocDtls.Typ = "CRN"
@@ -1104,7 +1062,7 @@ Module Module1
                 EInvoiceRoot.Item(0).BuyerDtls.Gstin = sqlReader("PARTYGSTIN")
                 EInvoiceRoot.Item(0).BuyerDtls.LglNm = sqlReader("Party")
 
-                Dim sqlconnection2 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection2 = New SqlConnection(Fields(0))
                 sqlconnection2.Open()
                 Dim sqlcommand2 As SqlCommand = New SqlCommand("Select *  from tblcompanyMaster ", sqlconnection2)
                 Dim sqlReader2 As SqlDataReader = sqlcommand2.ExecuteReader
@@ -1124,7 +1082,7 @@ Module Module1
                 End While
                 sqlconnection2.Close()
                 EInvoiceRoot.Item(0).BuyerDtls.Pos = sqlReader("stateid")
-                Dim sqlconnection3 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection3 = New SqlConnection(Fields(0))
                 sqlconnection3.Open()
                 Dim sqlcommand3 As SqlCommand = New SqlCommand("Select * ,case when email ='' then 'test@gmail.com'  when email is null then 'test@gmail.com' else email end AS emailaddress1  from tblLedger  where  Lid = @Lid", sqlconnection3)
                 sqlcommand3.Parameters.AddWithValue("@Lid", sqlReader("LedgerId"))
@@ -1133,7 +1091,6 @@ Module Module1
                     EInvoiceRoot.Item(0).BuyerDtls.Addr1 = Replace(Replace(sqlReader3("address"), Environment.NewLine, ","), vbCrLf, ",")
                     EInvoiceRoot.Item(0).BuyerDtls.Loc = sqlReader3("Area")
                     EInvoiceRoot.Item(0).BuyerDtls.Pin = sqlReader3("Pincode")
-                    Dim sqlconnection5 = New SqlConnection(STRSTRING(0))
                     EInvoiceRoot.Item(0).BuyerDtls.Stcd = sqlReader3("stateid")
                     EInvoiceRoot.Item(0).BuyerDtls.Ph = sqlReader3("MobileNo")
                     EInvoiceRoot.Item(0).BuyerDtls.Em = sqlReader3("emailaddress1")
@@ -1154,7 +1111,7 @@ Module Module1
                 EInvoiceRoot.Item(0).ValDtls.TotInvVal = Format(Val(sqlReader("Billamt") + Val(sqlReader("otherexpense").ToString())), "0.00")
 
 
-                Dim sqlconnection4 = New SqlConnection(STRSTRING(0))
+                Dim sqlconnection4 = New SqlConnection(Fields(0))
                 sqlconnection4.Open()
                 Dim sqlcommand4 As SqlCommand = New SqlCommand("Select *  from tblStockJournalDetail , tblitemmaster   where tblitemmaster.Itemid = tblStockJournalDetail.Itemid  And   vchid = @vchid order by slno ", sqlconnection4)
                 sqlcommand4.Parameters.AddWithValue("@vchid", sqlReader("Vchid"))
@@ -1170,7 +1127,7 @@ Module Module1
                         Else
                             ItemList.IsServc = "Y"
                         End If
-                        Dim sqlconnection6 = New SqlConnection(STRSTRING(0))
+                        Dim sqlconnection6 = New SqlConnection(Fields(0))
                         sqlconnection6.Open()
                         Dim sqlcommand6 As SqlCommand = New SqlCommand("Select hsncode  from tblhsncode  where    hsnid = @hsnid", sqlconnection6)
                         sqlcommand6.Parameters.AddWithValue("@hsnid", sqlReader4("hsnid"))
@@ -1182,7 +1139,7 @@ Module Module1
                         ' Inward quantity is the default. It is replaced by outward quantity for
                         ' "PR".
                         ItemList.Qty = Val(sqlReader4("QTYIN"))
-                        If STRSTRING(4).Contains("PR") Then
+                        If Fields(4).Contains("PR") Then
                             ItemList.Qty = Val(sqlReader4("QTYOUT"))
                         End If
                         If sqlReader4("unit").ToString().Contains("-") Then
@@ -1192,7 +1149,7 @@ Module Module1
                         End If
 
                         ItemList.UnitPrice = Format(Val(sqlReader4("SRATE")), "0.00")
-                        If STRSTRING(4).Contains("PR") Then
+                        If Fields(4).Contains("PR") Then
                             ItemList.UnitPrice = Format(Val(sqlReader4("PRATE")), "0.00")
                         End If
 
@@ -1240,7 +1197,7 @@ Module Module1
 
                 Dim ClsFileOperation1 As ClsFileOperation = New ClsFileOperation
                 Try
-                    If Directory.Exists("C: \RALNEZOData\EInvoice") = False Then
+                    If Directory.Exists("C:\RALNEZOData\EInvoice") = False Then
                         Directory.CreateDirectory("C:\RALNEZOData\EInvoice")
                     End If
                 Catch ex As Exception
