@@ -109,7 +109,6 @@ Module Module1
                 ' Any other action does nothing.
                 If TrType = "Generate" Then
 
-
                     con = "Data Source=" & SqlServerName & ";Initial Catalog=" & CompanyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 
 
@@ -516,7 +515,6 @@ SI, tblItemMaster M where SI.ItemId=M.ItemID And SI.InvID =" & CStr(InvId) & ""
                 ' Non-ERP path. The company, e-way bill and item steps match the ERP path.
                 ' Only the tblSales query and the bill loop differ.
                 If TrType = "Generate" Then
-
 
                     con = "Data Source=" & SqlServerName & ";Initial Catalog=" & CompanyCode & ";Persist Security Info=True;User ID=sa;Password=YOUR_DB_PASSWORD"
 

@@ -187,7 +187,6 @@ Partial Public Module ModuleAPI
 
                 apiResponseMessageStockMsSave = ""
 
-
                 Dim strParameters As String
                 ' rsdQty is the invoice line's qty as stored. No existing stock is added to it. If
                 ' the same itemCd appears on two lines, two entries are sent.

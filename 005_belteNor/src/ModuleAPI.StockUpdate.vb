@@ -287,8 +287,6 @@ Partial Public Module ModuleAPI
                 'BUILD SALES FIRST!
 
 
-
-
                 'SALES
 
                 Dim selStockQuery As String = "SELECT '' tpin, '' bhfId, spplrInvcNo sarNo, 0 orgSarNo, 'M' regTyCd, spplrTpin custTpin, spplrNm custNm, spplrBhfId custBhfId, pmtTyCd sarTyCd, CONVERT(VARCHAR(8), cfmDt, 112) AS   ocrnDt, totItemCnt, totTaxblAmt, totTaxAmt, totAmt, remark, 'ADMIN' regrId, 'ADMIN' regrNm, 'ADMIN' modrNm, 'ADMIN' modrId, itemSeq, itemCd, itemClsCd, itemNm, pkgUnitCd, pkg, qtyUnitCd, qty, prc, splyAmt, taxblAmt, vatCatCd, vatAmt AS taxAmt, dcAmt totDcAmt, totAmt FROM TblTransPurchaseSaleInfo WHERE spplrInvcNo = @spplrInvcNo"
